@@ -554,6 +554,7 @@ NovaEmpresa:
 
       With oSql
         If .CR_Traduz(M_SqlNR & SubSQL.ToString(), False) Then
+          If Not RS Is Nothing AndAlso RS.State = ADODB.ObjectStateEnum.adStateOpen Then RS.Close()
 11595:
           RS = goCnxP.Execute(.CR_SQLGerado & M_SubSqlB, , 0)
           'carrega quantidade total de registros, para obtencao dos percentuais
@@ -589,6 +590,7 @@ NovaEmpresa:
     With oSql
 11705:
       If .CR_Traduz(M_SqlG & SubSQL.ToString(), False) Then
+        If Not RS Is Nothing AndAlso RS.State = ADODB.ObjectStateEnum.adStateOpen Then RS.Close()
 11710:
         If iTrt = 2 And Not BRD(50).Num = 1 Then
 11715:
@@ -1610,8 +1612,6 @@ NovaEmpresa:
           oAudit.CR_Registra(sIdFolha & "  ** Matricula: " & PES.lNroMatr & " (Filial: " & PES.iNroFilial & ")  ** Rescisão para Colaborador em férias - cancelado pelo usuário")
 14850:
           GoTo Trata10120
-        Else
-          GoTo ProxReg
         End If
       End If
 
@@ -1945,7 +1945,7 @@ ProxEmpresa:
     '*fecha recordset de processamento
 FechaP:
 
-    If Not RS Is Nothing Then
+    If Not RS Is Nothing AndAlso RS.State = ADODB.ObjectStateEnum.adStateOpen Then
       RS.Close()
     End If
     RS = Nothing

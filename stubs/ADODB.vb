@@ -30,6 +30,7 @@ Namespace ADODB
     End Enum
 
     Public Enum ObjectStateEnum
+        adStateClosed = 0
         adStateOpen = 1
     End Enum
 
@@ -125,6 +126,7 @@ Namespace ADODB
                     RecordsAffected = rd.RecordsAffected
                 End Using
             End Using
+            rs.mAberto = rs.mNomes.Length > 0
             cmd.Dispose()
             Return rs
         End Function
@@ -135,12 +137,14 @@ Namespace ADODB
     End Class
 
     ''' <summary>
-    ''' The rows of one result, held in memory, and the position of the current row.
+    ''' The rows of one result, held in memory, and the position of the current row. As in ADO, it
+    ''' is open only when a statement that returns rows filled it, and closing it twice fails.
     ''' </summary>
     Public Class Recordset
         Friend mNomes As String() = New String() {}
         Friend mLinhas As New List(Of Object())
         Friend mPos As Integer
+        Friend mAberto As Boolean
         Private mFields As Fields
 
         Public Property ActiveConnection As Connection
@@ -170,7 +174,15 @@ Namespace ADODB
             mPos += 1
         End Sub
 
+        Public ReadOnly Property State() As Integer
+            Get
+                Return If(mAberto, ObjectStateEnum.adStateOpen, ObjectStateEnum.adStateClosed)
+            End Get
+        End Property
+
         Public Sub Close()
+            If Not mAberto Then Throw New InvalidOperationException("Operation is not allowed when the object is closed.")
+            mAberto = False
             mLinhas.Clear()
             mPos = 0
         End Sub

@@ -186,14 +186,15 @@ Public Class FolhasEspeciaisTests
         Assert.Contains("** Cancelada: Férias calculadas na competência!", Log())
         Assert.Contains("** Cálculo interrompido por erro!", Log())
         Assert.Equal(101, oPdr.CR_aMatricula)
-        ' No, and then "Rescisão para Colaborador em Férias! Continua?" Yes: she is skipped.
+        ' No, and then "Rescisão para Colaborador em Férias! Continua?" Yes: her termination is
+        ' calculated, 20 days of 3000 / 30 and 10/12 of 3000 of vacation, INSS on the 20 days.
         mCaixas.Clear()
         mBotoes.Enqueue("No") : mBotoes.Enqueue("Yes")
         Roda(vAna)
         Assert.Equal({"Há Férias calculadas nesta competência! Interrompe?", "Rescisão para Colaborador em Férias! Continua?"}, mCaixas)
         Assert.Contains("** Rescisão para Colaborador em férias - Matricula: 101", Log())
-        Assert.Equal("", Ficha(1, "RES"))
-        Assert.Equal("1 11/03/2024 09/04/2024 2", Situacoes())
+        Assert.Equal("50:158.82 110:2000 111:2500 900:2000 990:4341.18", Ficha(1, "RES"))
+        Assert.Equal("1 11/03/2024 09/04/2024 2;1 20/03/2024 20/03/2024 3", Situacoes())
     End Sub
 
     <Fact>
