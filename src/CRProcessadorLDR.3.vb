@@ -253,6 +253,7 @@ SelecaoPessoas:
             M_s76MontaSQLNR(iTipoTemp)
             With M_PdrLib.oSql
                 If .CR_Traduz(M_SqlNR & sSel, False) Then
+                    If rs IsNot Nothing AndAlso rs.State = ObjectStateEnum.adStateOpen Then rs.Close()
                     rs = goCnxP.Execute(.CR_SQLGerado, , 0)
                     If Not rs.EOF Then
                         nTot = 0 & rs.Fields("NRec").Value
@@ -284,6 +285,7 @@ SelecaoPessoas:
 
         With M_PdrLib.oSql
             If .CR_Traduz(M_SqlG, False) Then
+                If rs IsNot Nothing AndAlso rs.State = ObjectStateEnum.adStateOpen Then rs.Close()
                 rs = goCnxP.Execute(.CR_SQLGerado, , 0)
                 If rs.EOF Then
                     If pModo = crEnumModoCalculo.cr1ModoGlobal Then
@@ -514,6 +516,7 @@ ProximaEmpresa:
 
 FimLoopMultiEmpresa:
 
+        If rs IsNot Nothing AndAlso rs.State = ObjectStateEnum.adStateOpen Then rs.Close()
         rs = Nothing
         Erase M_PdrLib.BRD
         Erase M_PdrLib.BRG
