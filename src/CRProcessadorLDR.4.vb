@@ -140,6 +140,7 @@ Partial Public Class CRProcessadorLDR
 			.CR_aUserID = UCase(mCodUsuario)
 			.CR_aNroModulo = 6
 			If Not .CR_Inicializa Then
+				mMsgErro = "Falha ao inicializar a trilha de auditoria!"
 				Exit Function
 			End If
 		End With
