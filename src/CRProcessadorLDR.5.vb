@@ -263,6 +263,7 @@ EscolheEmpr:
             'Esse memo select é para contar o nro. de reg a serem processados (Param FileLines)
             With oSql
                 If .CR_Traduz(M_SqlNR & sFiltroAdd, False) Then
+                    If tRS IsNot Nothing AndAlso tRS.State <> ADODB.ObjectStateEnum.adStateClosed Then tRS.Close()
                     tRS = goCnxP.Execute(.CR_SQLGerado)
                     If Not tRS.EOF Then
                         lTotLinhas = 0 & tRS.Fields("NRec").Value
@@ -295,6 +296,7 @@ EscolheEmpr:
         M_SqlG = M_SqlG & sFiltroAdd & " ORDER BY mteNroMatrExterno"
         With oSql
             If .CR_Traduz(M_SqlG) Then
+                If tRS IsNot Nothing AndAlso tRS.State <> ADODB.ObjectStateEnum.adStateClosed Then tRS.Close()
                 tRS = goCnxP.Execute(.CR_SQLGerado)
                 If tRS.EOF Then
                     If pModo = crEnumModoCalculo.cr1ModoGlobal Then
@@ -486,6 +488,7 @@ ProxEmpresa:
 
 SaiDaRotina:
         'Destruição de Objetos
+        If tRS IsNot Nothing AndAlso tRS.State <> ADODB.ObjectStateEnum.adStateClosed Then tRS.Close()
         tRS = Nothing
         BRD = Nothing
         BRG = Nothing
