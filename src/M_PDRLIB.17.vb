@@ -58,9 +58,9 @@ Partial Module M_PdrLib
                 If Day(CDate(pDataI)) <= Day(CDate(DtI)) Then
                     ' Dates are rebuilt as dd/MM/yyyy strings, so CDate must parse day first under
                     ' the current culture.
-                    dataP = CDate(CStr(Day(CDate(pDataI))) & "/" & Format6(Month(CDate(DtI)), "0#") & "/" & Year(CDate(DtI))).ToString("dd/MM/yyyy")
+                    dataP = DateAdd("m", DateDiff("m", CDate(pDataI), CDate(DtI)), CDate(pDataI)).ToString("dd/MM/yyyy")
                 Else
-                    dataP = CDate(CStr(Day(CDate(pDataI))) & "/" & Format6(Month(DateAdd("m", -1, DtI)), "0#") & "/" & Year(DateAdd("m", -1, DtI))).ToString("dd/MM/yyyy")
+                    dataP = DateAdd("m", DateDiff("m", CDate(pDataI), DateAdd("m", -1, DtI)), CDate(pDataI)).ToString("dd/MM/yyyy")
                 End If
 
                 TamFaixa = 0
@@ -83,8 +83,8 @@ Partial Module M_PdrLib
                             DtFaixaI = DtFaixaI + 1
                         End If
                     End If
-                    dataP = DateAdd("m", 1, dataP)
-                    dataDtF = CDate(CStr(Day(CDate(pDataI))) & "/" & Format6(Month(CDate(dataP)), "0#") & "/" & Year(CDate(dataP))).ToString("dd/MM/yyyy")
+                    dataP = DateAdd("m", DateDiff("m", CDate(pDataI), CDate(dataP)) + 1, CDate(pDataI))
+                    dataDtF = CDate(dataP).ToString("dd/MM/yyyy")
                 Loop
                 rs.MoveNext()
             Loop
@@ -263,6 +263,7 @@ Trata_Erro:
             If PasseiData = True Then
                 DtI = mes(nrM).Data
             Else
+                If mes(nrM).NrGeral <> 0 Then nrM = nrM + 1
                 DtI = mes(nrM - 1).Data
                 DtI = DateAdd6("d", 1, DtI)
             End If
@@ -294,7 +295,7 @@ Trata_Erro:
             DtRetFim = DtF
         End If
 
-        Return DtRetFim
+        M_f77DeterFimPerAqs = DtRetFim
 
 Trata_Saida:
 
@@ -414,6 +415,8 @@ Trata_Erro:
         ' Sized to MAXIMO + 1 so every existing code is a valid index, including 0 when the table
         ' is empty.
         ReDim M_vSituacao(Maximo + 1)
+        rsSit.Close()
+        rsSit = Nothing
 
         rsSit = goCnxA.Execute("SELECT cadCodDetassunto FROM SITUACAO ORDER BY cadCodDetassunto ASC")
 
