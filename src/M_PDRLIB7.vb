@@ -420,6 +420,7 @@ L0:
                     iExecucao += 1
                 End If
             End If
+            rs.Close()
             If iStatus = 0 Then
                 SQL.Clear()
                 SQL.Append("INSERT INTO CST_LIQUIDO_CHEQUE(")
@@ -485,6 +486,7 @@ L2:
         Else
             iRetorno = M_fMsgErro(Err.Number, Err.Description, 0, "Geração da Ficha Financeira")
         End If
+        If Not rs Is Nothing AndAlso rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         M_f76FlushFichaFinanc = False
         ' Clears the error and leaves through Exit Function.
         Resume L1
