@@ -101,6 +101,7 @@ Partial Module M_PdrLib
         oSql.Append("SELECT sitCodSituacao FROM SITUACAO_PESSOA  ")
         oSql.Append(" WHERE sitCodPessoa=" & SIT.lCodPess)
         oSql.Append(" AND sitDataInicio=" & oDll.CR_FormatData(SIT.dtIniSit, M_iClasseBD))
+        If rs IsNot Nothing Then rs.Close() : rs = Nothing
         rs = goCnxA.Execute(oSql.ToString)
 
         ' bExisteSit chooses between insert and update further down. sSitAtual is read only when a
@@ -119,6 +120,7 @@ Partial Module M_PdrLib
             oSql.Append("SELECT hfaCodPessoa FROM HIST_FERIAS_AQS  ")
             oSql.Append(" WHERE hfaCodPessoa=" & PES.lCodPess)
             oSql.Append(" AND hfaInicPerAquisitivo=" & oDll.CR_FormatData(FER.dtIniAqs, M_iClasseBD))
+            If rs IsNot Nothing Then rs.Close() : rs = Nothing
             rs = goCnxA.Execute(oSql.ToString)
 
             If rs.EOF Then
@@ -309,6 +311,7 @@ Partial Module M_PdrLib
 
             oSql.Clear()
             oSql.Append("select PESENDESTADO from pessoa_pess where PESCODPESSOA=" & PES.lCodPess)
+            If rs IsNot Nothing Then rs.Close() : rs = Nothing
             rs = goCnxA.Execute(oSql.ToString)
 
             If Not rs.EOF Then
@@ -320,6 +323,7 @@ Partial Module M_PdrLib
                 ' row is always inserted.
                 oSql.Append("Select * from " & Owner & "ADO_INT_AGENTES where AGN_ST_CPF = '" & Convert.ToUInt64(PES.CPFNumeroDigito).ToString("000\.000\.000\-00") & "'")
 
+                rs.Close() : rs = Nothing
                 rs = goCnxA.Execute(oSql.ToString)
                 If rs.EOF Then
                     sOperacao = "'I'"
@@ -447,6 +451,7 @@ Erro_Renamed:
 
 Saida:
 
+        If rs IsNot Nothing Then rs.Close()
         rs = Nothing
         Exit Function
 
