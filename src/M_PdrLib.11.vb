@@ -79,7 +79,7 @@ Partial Module M_PdrLib
                     Case 210 To 212
                         c = "VAR(" & O1 & ")." & s1 & " -> VAR(" & O2 & ")." & s1
                     Case 221
-                        c = "VAR(" & O1 & ")." & s1 & " -> RUB(" & O2 & ")." & IIf(O2 = 1, "Valor", "Ref")
+                        c = "VAR(" & O1 & ")." & s1 & " -> RUB(" & O2 & ")." & IIf(A1 = 1, "Valor", "Ref")
                     Case 230 To 232
                         c = "VAR(" & O1 & ")." & s1 & " -> RI(" & O2 & ")." & s1
                     Case 240 To 242
