@@ -236,6 +236,7 @@ endErr:
 
             Dim rsPes As New Recordset
 
+            goCnxA.BeginTrans()
             bTrans = True
 
             If Not bSitPessExist Then
@@ -270,6 +271,7 @@ endErr:
             sSQL.Append(" AND mteCodPessoa=" & SIT.lCodPess)
             goCnxA.Execute(sSQL.ToString, , -1)
 
+            goCnxA.CommitTrans()
             bTrans = False
 
             M_fBuscaLogCalculo = True
@@ -291,6 +293,7 @@ endErr:
         ' Any failure returns False, and its number and description go to M_fMsgErro.
         M_fMsgErro(Err.Number, Err.Description, crEnumTipoErro.crErro, "Busca Log de Cálculo")
         If bTrans Then
+            goCnxA.RollbackTrans()
             bTrans = False
         End If
         M_fBuscaLogCalculo = False
@@ -559,6 +562,8 @@ GestErr:
             If IsDBNull(rs.Fields("movCodLotacao").Value) = False Then
                 sCodLotac = rs.Fields("movCodLotacao").Value
             End If
+            rs.Close()
+            rs = Nothing
 
             sSQL.Clear()
 

@@ -39,7 +39,8 @@ Namespace ADODB
     ''' code relies on that (rConn = Nothing, goCnxA = New ...); .NET cannot see that moment, so
     ''' no server session is held between statements: each one takes a session from Npgsql's pool
     ''' and gives it back. A SET therefore lasts one statement; the database's own settings
-    ''' (src/db) apply. Nothing opens a transaction, so every statement commits alone.
+    ''' (src/db) apply. Between BeginTrans and CommitTrans/RollbackTrans one session is held, and
+    ''' the statements of the connection run in its transaction.
     ''' CursorLocation is kept but changes nothing: rows are always read into memory.
     ''' </summary>
     Public Class Connection
@@ -80,8 +81,31 @@ Namespace ADODB
             mCS = oNpg.ConnectionString
         End Sub
 
+        ' The session and transaction held from BeginTrans; Nothing outside one.
+        Private mTrans As NpgsqlTransaction
+
         Public Sub Close()
             mCS = ""
+        End Sub
+
+        Public Sub BeginTrans()
+            Dim c As New NpgsqlConnection(mCS)
+            c.Open()
+            mTrans = c.BeginTransaction()
+        End Sub
+
+        Public Sub CommitTrans()
+            Dim c As NpgsqlConnection = mTrans.Connection
+            mTrans.Commit()
+            mTrans = Nothing
+            c.Dispose()
+        End Sub
+
+        Public Sub RollbackTrans()
+            Dim c As NpgsqlConnection = mTrans.Connection
+            mTrans.Rollback()
+            mTrans = Nothing
+            c.Dispose()
         End Sub
 
         Public ReadOnly Property State() As Integer
@@ -105,9 +129,11 @@ Namespace ADODB
         ' Server errors leave as Npgsql's PostgresException, whose Message holds the server's text.
         Friend Function Executa(ByVal cmd As NpgsqlCommand, ByRef RecordsAffected As Object) As Recordset
             Dim rs As New Recordset
-            Using c As New NpgsqlConnection(mCS)
-                c.Open()
+            Dim c As NpgsqlConnection = If(mTrans Is Nothing, New NpgsqlConnection(mCS), mTrans.Connection)
+            Try
+                If mTrans Is Nothing Then c.Open()
                 cmd.Connection = c
+                cmd.Transaction = mTrans
                 cmd.CommandTimeout = CommandTimeout
                 Using rd As NpgsqlDataReader = cmd.ExecuteReader()
                     Do
@@ -125,7 +151,9 @@ Namespace ADODB
                     Loop While rd.NextResult()
                     RecordsAffected = rd.RecordsAffected
                 End Using
-            End Using
+            Finally
+                If mTrans Is Nothing Then c.Dispose()
+            End Try
             rs.mAberto = rs.mNomes.Length > 0
             cmd.Dispose()
             Return rs
