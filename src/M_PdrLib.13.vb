@@ -442,6 +442,8 @@ Erro_Select:
                     rs2.MoveNext()
                 Loop
             End If
+            rs2.Close()
+            rs2 = Nothing
             rs.MoveNext()
         Loop
 
@@ -450,6 +452,8 @@ Erro_Select:
 Fim:
         If Not rs2 Is Nothing Then rs2.Close()
         rs2 = Nothing
+        If Not rs Is Nothing Then rs.Close()
+        rs = Nothing
         Exit Function
 
 Erro_Montagem:
