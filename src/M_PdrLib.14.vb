@@ -478,6 +478,9 @@ Trata_Erro:
         M_f76CarregaDistrQH = True
 
 L0:
+        If Not oRs Is Nothing Then
+            oRs.Close()
+        End If
         oRs = Nothing
         Exit Function
 
