@@ -196,6 +196,8 @@ LC_Loop1:
             L_SqlStr.append(" GROUP BY movCodRubrica")
         End If
 
+        RdoAux.Close()
+        RdoAux = Nothing
         RdoAux = goCnxA.Execute(L_SqlStr.ToString)
 
         Dim Campo2_1 As ADODB.Field = RdoAux.Fields(0)
@@ -304,6 +306,8 @@ LC_Erro:
         ' skips this check.
         L_SqlStr.Append(" ORDER BY disDtFimEstabilidade DESC ")
 
+        RdoAux.Close()
+        RdoAux = Nothing
         RdoAux = goCnxA.Execute(L_SqlStr.ToString)
 
         If Not RdoAux.EOF AndAlso Not IsDBNull(RdoAux.Fields("disDtFimEstabilidade").Value) Then
@@ -321,6 +325,8 @@ LC_Erro:
         L_SqlStr.append(" FROM SAU_CIPA_MEMBRO WHERE cipCodPessoa = " & pCodPessoa)
         L_SqlStr.Append(" ORDER BY cipDataFimEstabilidade DESC ")
 
+        RdoAux.Close()
+        RdoAux = Nothing
         RdoAux = goCnxA.Execute(L_SqlStr.ToString)
 
         If Not RdoAux.EOF AndAlso Not IsDBNull(RdoAux.Fields("cipDataFimEstabilidade").Value) Then
@@ -341,6 +347,8 @@ LC_Erro:
         L_SqlStr.Append(" And hafDataFimEstabil Is Not null")
         L_SqlStr.Append(" ORDER BY hafDataFimEstabil DESC ")
 
+        RdoAux.Close()
+        RdoAux = Nothing
         RdoAux = goCnxA.Execute(L_SqlStr.ToString)
 
         If Not RdoAux.EOF AndAlso Not IsDBNull(RdoAux.Fields("hafDataFimEstabil").Value) Then
