@@ -313,6 +313,7 @@ Erro_Function:
                     pFerMes = 0
                 End If
 
+                rdoTab.Close()
                 ' BETWEEN includes both ends, so the second range starts the day after month end
                 ' to avoid counting that day twice. All days from there to dtFimUsu go to
                 ' pFerMesSeg.
