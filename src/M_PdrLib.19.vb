@@ -422,6 +422,7 @@ Partial Friend Module M_PdrLib
                                 BRD(60).Num = BRD(60).Num + TotalDias
                             End If
                         End If
+                        ArAfast.Close()
                         ' 20040626
                     Case 11
                         '20050412
@@ -445,6 +446,7 @@ Partial Friend Module M_PdrLib
                                 BRD(61).Num = BRD(61).Num + TotalDias
                             End If
                         End If
+                        ArAfast.Close()
                     Case 15
                         BRD(119).Num = BRD(119).Num + TotalDias
                     Case 16
@@ -593,6 +595,8 @@ NaoAchouSit:
             Sql.Append(" And prfInicUsofruicao <= " & oDll.CR_FormatData(CStr(F_dFimPesq), M_iClasseBD))
             Sql.Append(" And prfFimUsofruicao >= " & oDll.CR_FormatData(CStr(F_dIniPesq), M_iClasseBD))
             Sql.Append(" ORDER BY prfInicUsofruicao ASC")
+            Ar.Close()
+            Ar = Nothing
             Ar = goCnxA.Execute(Sql.ToString, , 0)
             iDataPerIni = Ar.Fields(0)
             iDataPerFim = Ar.Fields(1)
@@ -718,6 +722,8 @@ NaoAchouSit:
             '20090619
             Sql.Append(" And hdcDataOcorrencia <= " & oDll.CR_FormatData(CStr(F_dFimPesq), M_iClasseBD))
             Sql.Append(" ORDER BY hdcDataOcorrencia ASC")
+            Ar.Close()
+            Ar = Nothing
             Ar = goCnxA.Execute(Sql.ToString, , 0)
 
             Dim iSuspAdvertencia As Field, iSuspData As Field, iSuspQtde As Field
