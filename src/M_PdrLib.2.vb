@@ -289,6 +289,9 @@ RotInvalida:
         End With
 RotSaida:
 
+        If Not rsql Is Nothing Then
+            rsql.Close()
+        End If
         rsql = Nothing
         Exit Sub
 
@@ -537,6 +540,9 @@ RotErro:
                 End If
 
             End If
+
+            rsql.Close()
+            rsql = Nothing
 
             lComando.Clear()
             lComando.Append("SELECT * FROM HIST_SALARIO_GRADE")
