@@ -163,6 +163,7 @@ Partial Module M_PdrLib
         sSQL.Append(" AND Dia BETWEEN " & oDll.CR_FormatData(F_dIniPesq, M_iClasseBD))
         sSQL.Append(" AND " & oDll.CR_FormatData(F_dFimPesq, M_iClasseBD))
 
+        rs.Close()
         rs = goCnxA.Execute(sSQL.ToString, , 0)
         Dim F1 = rs.Fields(0)
         Dim F2 = rs.Fields(1)
@@ -204,7 +205,9 @@ RetornoPeriodoPonto_M_f76GetJornada:
 ' was set before arriving here.
 LError_M_f76GetJornada:
 
+        If Not rs Is Nothing AndAlso (rs.State And ObjectStateEnum.adStateOpen) <> 0 Then rs.Close()
         rs = Nothing
+        If Not rsParam Is Nothing AndAlso (rsParam.State And ObjectStateEnum.adStateOpen) <> 0 Then rsParam.Close()
         rsParam = Nothing
 
         Exit Function
@@ -256,6 +259,7 @@ BuscaPeriodoPonto_M_f76GetJornada:
                 sSQL.Append(" WHERE CodEmpresa = '000'")
                 sSQL.Append(" AND Codigo = " & 35)
 
+                rsParam.Close()
                 rsParam = goCnxA.Execute(sSQL.ToString, , 0)
 
                 If Not rsParam.EOF Then
@@ -291,9 +295,9 @@ BuscaPeriodoPonto_M_f76GetJornada:
             dDtIniPeriodo = CDate(FPG.DtIniVigOrig)
             dDtFimPeriodo = CDate(FPG.DtFimVigOrig)
         Else
-            ' The date is built as day/month/year text before conversion.
-            dDtFimPeriodo = VBLibrary.VB6Methods.CDate6(VBLibrary.VB6Methods.Format6(VBLibrary.VB6Methods.Format6(M_DiaFechaApurFaltas, "0#", 0, 0) & "/" & VBLibrary.VB6Methods.Format6(Month(CDate(FPG.DtFimVigOrig)), "0#", 0, 0) & "/" & CStr(Year(CDate(FPG.DtFimVigOrig))), Nothing, 0, 0))
-            dDtIniPeriodo = VBLibrary.VB6VariantMethods.DateAdd6("d", 1, VBLibrary.VB6VariantMethods.DateAdd6("m", -1, dDtFimPeriodo))
+            ' The date is built from year, month and day, with the day limited to the last day of that month.
+            dDtFimPeriodo = DateSerial(Year(CDate(FPG.DtFimVigOrig)), Month(CDate(FPG.DtFimVigOrig)), Math.Min(CInt(M_DiaFechaApurFaltas), Date.DaysInMonth(Year(CDate(FPG.DtFimVigOrig)), Month(CDate(FPG.DtFimVigOrig)))))
+            dDtIniPeriodo = VBLibrary.VB6VariantMethods.DateAdd6("d", 1 + M_DiaFechaApurFaltas - Day(dDtFimPeriodo), VBLibrary.VB6VariantMethods.DateAdd6("m", -1, dDtFimPeriodo))
         End If
 
         ' Any nonzero parameter 35 moves both ends back one month.
@@ -321,6 +325,7 @@ BuscaPeriodoPonto_M_f76GetJornada:
         sSQL.Append(" AND " & oDll.CR_FormatData(dDtFimPeriodo, M_iClasseBD))
         sSQL.Append(" ORDER BY HC.Dia ASC")
 
+        rs.Close()
         rs = goCnxA.Execute(sSQL.ToString, , 0)
         Dim H1 = rs.Fields(0)
 
@@ -344,6 +349,7 @@ BuscaPeriodoPonto_M_f76GetJornada:
         ' Only branch holidays (code 2) reduce time-clock work days.
         sSQL.Append(" AND TipoOcorrencia=2")
 
+        rs.Close()
         rs = goCnxA.Execute(sSQL.ToString, , 0)
 
         If Not rs.EOF Then
