@@ -431,6 +431,7 @@ TrataErro:
                 sSubSQLB.Append(" AND pclESDataCompetenciaCons2 = " & FPG.Competencia)
                 sSubSQLB.Append(" AND pclESInicVigenciaCons2 = " & oDll.CR_FormatData(FPG.DtIniVig, M_iClasseBD))
                 sSubSQLB.Append(" AND pclESCaracFolhaCons2 = " & FPG.FolhaComplem & "))")
+                sSubSQLB.Append(" AND pclCaracFolha = 1")
                 sSubSQLB.Append(")")
             ElseIf FPG.FolhaComplem = 0 Or F_AbrangFolhaComplem = 1 Then
                 If FPG.CalculaDesligados = 0 Then
