@@ -112,6 +112,7 @@ Partial Module M_PdrLib
 
         '>------------------Férias em Atraso (fim)----------------------<'
 
+        lRsHis.Close()
         lRsHis = Nothing
 
         If lTemFeriasAtrasado Then
@@ -201,7 +202,7 @@ Partial Module M_PdrLib
                             FER.DirMax = 0
                             FER.Saldo = 0
                             FER.Antecip = 0
-                        End If
+                        Else
                         bFruicaoPosterior = False
                         ' The fields now read the row reached by the MoveNext above, not the
                         ' period-3 row.
@@ -246,6 +247,7 @@ Partial Module M_PdrLib
 
                                 End If
                             End If
+                        End If
                         End If
                     End If
                 End If
@@ -338,7 +340,7 @@ Partial Module M_PdrLib
         RSC.AvFerProp = lAvos - RSC.AvFerVenc
 
         'Verifica se Houve férias em atraso para o período anterior
-        If bNovoPeriodoAquisitivo And lTemFeriasAtrasado Then
+        If bNovoPeriodoAquisitivo And lTemFeriasAtrasado AndAlso Not lRsHis.EOF Then
 
             If fldGozoAbono.Value = 0 Then
                 ' Days are turned into months at 2.5 days each, so 15 days give 6.
