@@ -58,7 +58,6 @@ Partial Module M_PdrLib
         Dim lDtFim As Object = Nothing
         Dim lDtMax As Object = Nothing
         Dim lProgAberto As Boolean
-        Dim vtCompPAFim() As Object
 
         On Error GoTo L2
 
@@ -102,6 +101,7 @@ Partial Module M_PdrLib
         Else
             lFeriasAberto = False
         End If
+        lRs.Close()
         lRs = Nothing
 
         If lFeriasAberto Then
@@ -186,7 +186,7 @@ Partial Module M_PdrLib
                             FER.Saldo = 0
                             FER.Antecip = 0
 
-                        End If
+                        Else
                         lVencGozo = False
                         ' The middle enjoyment counts toward the balance only if it also starts
                         ' after the payroll end.
@@ -232,6 +232,7 @@ Partial Module M_PdrLib
 
                                 End If
                             End If
+                        End If
                         End If
                     End If 'Fim da verificação do registro
                 End If
@@ -287,7 +288,7 @@ Partial Module M_PdrLib
         lInd = 0
         ' These arrays are rebuilt on every call. Index 0 is left empty and entries start at 1.
         ReDim M_vtCompPAIni(0)
-        ReDim vtCompPAFim(0)
+        ReDim M_vtCompPAFim(0)
         M_dtPerAqsProporcional = ""
 
         'Verificar se a data inicial do período aquisitivo atual é inferior 
@@ -447,6 +448,7 @@ Partial Module M_PdrLib
                         M_dtPerAqsProporcional = ""
                     End If
                 End If
+            End If
 
                 If lVenc Then
                     lAvisoVenc = M_f77VerifFaltas(lPropAtual, lD2, lD1)
@@ -475,13 +477,12 @@ Partial Module M_PdrLib
                 If M_f77VerifSuspContr(PES.lCodPess, lD1, lD2) = 1 Then
                     lD2 = M_f77DeterFimPerAqs(PES.lCodPess, lD1, lD2)
                 End If
-            End If
         Loop
 
         RSC.AvFerVenc = lDVenc
         RSC.AvFerProp = lDProp
 
-        If lProgAberto And lFeriasAberto Then
+        If lProgAberto And lFeriasAberto AndAlso Not lRs.EOF Then
             'AQUI EH COM EXATIDAO 
             If lRs.Fields("hfgAbonoPecuniario").Value = 0 Then
                 ' Dividing by 2.5 turns days into months, since 30 days over 12 months is 2.5 days
@@ -508,7 +509,7 @@ Partial Module M_PdrLib
             ' When the schedule is open, the acquisition months recorded in the loop are
             ' discarded.
             ReDim M_vtCompPAIni(0)
-            ReDim vtCompPAFim(0)
+            ReDim M_vtCompPAFim(0)
         Else
             lProgAberto = False
             M_fCalcFeriasProvAfInterno = True
