@@ -944,11 +944,11 @@ RetGosub7:
                                     If BRB(cOP1).Campo(cOP2) < 0 Then BRB(cOP1).Campo(cOP2) = 0
                                     ObjRet.Num = CDbl(VB6Methods.Format6(ObjRet.Num + BRB(cOP1).Campo(cOP2), "#,##0.000000", 0, 0))
                                 Case 3
-                                    ' Sums with RI and RG are rounded to seven decimals rather
-                                    ' than six.
-                                    ObjRet.Num = CDbl(VB6Methods.Format6(ObjRet.Num + BRD(cOP1).Num, "#,##0.0000000", 0, 0))
+                                    ' Sums with RI and RG are rounded to six decimals, like the
+                                    ' other results.
+                                    ObjRet.Num = CDbl(VB6Methods.Format6(ObjRet.Num + BRD(cOP1).Num, "#,##0.000000", 0, 0))
                                 Case 4
-                                    ObjRet.Num = CDbl(VB6Methods.Format6(ObjRet.Num + BRG(cOP1).Num, "#,##0.0000000", 0, 0))
+                                    ObjRet.Num = CDbl(VB6Methods.Format6(ObjRet.Num + BRG(cOP1).Num, "#,##0.000000", 0, 0))
                                 Case 5
                                     ObjRet.Num = CDbl(VB6Methods.Format6(ObjRet.Num + TMP(cOP1), "#,##0.000000", 0, 0))
                                 Case 6
@@ -1685,7 +1685,7 @@ RetGosub8:
                             pRegra = M_CXT.Regra
                             iLin = M_CXT.Linha
                             iRetC = M_CXT.IP
-                            iNumReg = iRetC - 1
+                            iNumReg = iRetC - iLin
                             M_iExPtr = iRetC
 
                             lRetorna = M_fGetVetMemoria(pRegra)
@@ -1837,7 +1837,7 @@ Atualizacao:
                 M_fCtrMon = 0
                 M_fSegue = False
                 ' Apresenta trecho da regra no monitor
-                If Not M_fCarregaImagemRegra(pCodRegra) Then
+                If Not M_fCarregaImagemRegra(pRegra) Then
                     GoTo FimErro
                 End If
                 fMonitor.List2.Visible = True
