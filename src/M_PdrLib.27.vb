@@ -145,7 +145,7 @@ Partial Friend Module M_PdrLib
                         iNumTabela = Val(Mid(sTabela, (iNroPosMatriz + 1)))
                     Else
                         sTabPlano = ""
-                        iNumTabela = CShort("")
+                        iNumTabela = 0
                     End If
                     iTpTabela = 3
                 Else
@@ -574,6 +574,8 @@ Select_pct_e0041:
         sSql.Append(" AND tbfDtInicVigencia<=" & oDll.CR_FormatData(M_dDtFimVigOrig, M_iClasseBD))
         sSql.Append(" ORDER BY tbfDtInicVigencia DESC, tbfNroFaixa ASC")
 
+        If Not rdRsDivSalarial Is Nothing Then rdRsDivSalarial.Close()
+        rdRsDivSalarial = Nothing
         rdRsDivSalarial = goCnxA.Execute(sSql.ToString, , 0)
 
         rdFld_LimiteSup = rdRsDivSalarial.Fields(0)
@@ -665,6 +667,8 @@ Exec_rub_e0041:
 
             sSql.Append(" AND finCodigoRubrica = " & BRD(56).Num)
 
+            If Not rdRsRubAssistMed Is Nothing Then rdRsRubAssistMed.Close()
+            rdRsRubAssistMed = Nothing
             rdRsRubAssistMed = goCnxA.Execute(sSql.ToString, , 0)
 
             If rdRsRubAssistMed.EOF Then
@@ -750,8 +754,8 @@ Exec_rub_e0041:
 
         GoTo Retorno_e0041
 
-' Both factors are reset before each query, so they stay 0 when no service bracket covers
-' iQtdMesesSal.
+' The multiplier is reset to 0 and the divisor to 1 before each query, so the employer share
+' is 0 when no service bracket covers iQtdMesesSal.
 Verifica_Salario_200:
 
         sCodEmpr = FPG.CodEmpresa
@@ -759,7 +763,7 @@ Verifica_Salario_200:
         Do While True
 
             dVlFatorMultiplic = 0
-            dVlFatorDivisao = 0
+            dVlFatorDivisao = 1
 
             sSql.Clear()
             sSql.Append("SELECT tbfValorLimiteSup, tbfFatorMultiplic, tbfFatorDivisao FROM TABELA_FAIXA  ")
@@ -768,6 +772,8 @@ Verifica_Salario_200:
             sSql.Append(" AND tbfDtInicVigencia<=" & oDll.CR_FormatData(M_dDtFimVigOrig, M_iClasseBD))
             sSql.Append(" ORDER BY tbfDtInicVigencia DESC, tbfNroFaixa ASC")
 
+            If Not rdRsDivSalarial Is Nothing Then rdRsDivSalarial.Close()
+            rdRsDivSalarial = Nothing
             rdRsDivSalarial = goCnxA.Execute(sSql.ToString, , 0)
 
             rdFld_LimiteSupTempo = rdRsDivSalarial.Fields(0)
