@@ -251,6 +251,9 @@ CalcBenefTit:
         Else
             'Conta meses completos
             iTipoTabela = DateDiff("m", strTstBnf, FPG.DtFimVig)
+            If CStr(DateAdd("m", iTipoTabela, strTstBnf).ToString("yyyy/MM/dd")) > Format6(FPG.DtFimVig, "yyyy/mm/dd", 0, 0) Then
+                iTipoTabela = iTipoTabela - 1
+            End If
         End If
         ' IdLimite 0 means no upper bound. Otherwise the range IdInicio..IdLimite is inclusive.
         If Not (BFX_E(iPosBcdVlr).IdLimite = 0) Then
@@ -326,6 +329,10 @@ CalcBenefDep:
         sCmd.Append(" ORDER BY DataAlteracao DESC")
         ' Takes the latest salary on or before M_dDtFimVigOrig. With no history, BRD(1).Num is
         ' used.
+        If rsHistSal IsNot Nothing Then
+            rsHistSal.Close()
+            rsHistSal = Nothing
+        End If
         rsHistSal = goCnxA.Execute(sCmd.ToString(), , 0)
         If rsHistSal.EOF Then
             nVlrTitula = BRD(1).Num
@@ -343,9 +350,13 @@ RetFaixa:
         ' give "T1A".
         sCmd.Append(" AND tbfCodTabela='" & Replace(sTabelasDep & sTabelasTitular, "'", "''") & "'")
         sCmd.Append(" AND tbfDtInicVigencia<=" & oDll.CR_FormatData(M_dDtFimVigOrig, M_iClasseBD))
-        ' Rows come newest effective date first, then bands ascending, so the first band whose
-        ' upper limit is not below the salary wins.
+        ' Rows come newest effective date first, then bands ascending, so the first band of the
+        ' newest effective date whose upper limit is not below the salary wins.
         sCmd.Append(" ORDER BY tbfDtInicVigencia DESC, tbfNroFaixa ASC") 'BPOG-22839
+        If rsFaixa IsNot Nothing Then
+            rsFaixa.Close()
+            rsFaixa = Nothing
+        End If
         rsFaixa = goCnxA.Execute(sCmd.ToString(), , 0)
         If rsFaixa.EOF Then
             GoTo SemFaixa
@@ -354,7 +365,10 @@ RetFaixa:
         Dim dbl_tbfValorLimiteSup As Double
         Dim dbl_tbfFatorMultiplic As Double
         Dim dbl_tbfFatorDivisao As Double
+        Dim vDtInicVigencia As Object
+        vDtInicVigencia = rsFaixa.Fields("tbfDtInicVigencia").Value
         Do While Not rsFaixa.EOF
+            If Not vDtInicVigencia.Equals(rsFaixa.Fields("tbfDtInicVigencia").Value) Then Exit Do
             dbl_tbfValorLimiteSup = oDll.CR_fFormataValor(rsFaixa.Fields("tbfValorLimiteSup").Value)
             If nVlrTitula <= dbl_tbfValorLimiteSup Then
                 dbl_tbfFatorMultiplic = oDll.CR_fFormataValor(rsFaixa.Fields("tbfFatorMultiplic").Value)
@@ -395,7 +409,7 @@ Ret4:
 SemFaixa:
         ' The company's own table is tried first, then "000". If that also has no rows, message 20
         ' reports the table code.
-        If sEmpresa <> FPG.CodEmpresa Then GoTo SemTab
+        If sEmpresa <> FPG.CodEmpresa Or sEmpresa = "000" Then GoTo SemTab
         sEmpresa = "000"
         GoTo RetFaixa
 CalcBenefEmpFunc:
@@ -414,6 +428,10 @@ CalcBenefEmpFunc:
             sCmd.Append(" AND finCaracFolha = " & FPG.FolhaComplem)
             sCmd.Append(" AND finCodigoRubrica = " & BRD(56).Num)
 
+            If rs IsNot Nothing Then
+                rs.Close()
+                rs = Nothing
+            End If
             rs = goCnxA.Execute(sCmd.ToString, , 0)
             ' A row is inserted only when none exists for this person, dependent, payroll,
             ' competence, start date, complement flag and rubric. A rerun therefore adds no
