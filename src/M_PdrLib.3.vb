@@ -25,6 +25,8 @@ Partial Module M_PdrLib
         End If
 
 Label0:
+        ' Execute may have failed before lRs was set.
+        If Not lRs Is Nothing Then lRs.Close()
         lRs = Nothing
         Exit Function
 
