@@ -75,6 +75,8 @@ Partial Module M_PdrLib
 
         ' The query runs again because the recordset from Connection.Execute is forward-only and
         ' the count loop left it at EOF.
+        rs.Close()
+        rs = Nothing
         rs = goCnxA.Execute(strSQL.ToString, , 0)
 
         i = 0
@@ -321,6 +323,9 @@ TrataFalha:
         End If
 
 trataExecucao:
+        If Not rs Is Nothing Then
+            rs.Close()
+        End If
         rs = Nothing
         Exit Function
 
@@ -606,7 +611,7 @@ TrataFalha:
             icont = BRB(iCodRubrica).EndTot
             Do While icont <> -1
                 ' Busca na lista encadeada os registros analisando, somando.
-                If (Trim$(iNroPesFC0030) = "" Or Val(iNroPesFC0030) = BRTot(icont).CaracFolha) And sSiglaFolha = BRTot(icont).CodFolha Then
+                If Trim$(sSiglaFolha) = "" Or ((Trim$(iNroPesFC0030) = "" Or Val(iNroPesFC0030) = BRTot(icont).CaracFolha) And sSiglaFolha = BRTot(icont).CodFolha) Then
                     dataTmp = BRTot(icont).DataInic
                     iCmpVig = Year(dataTmp) & VBLibrary.VB6Methods.Format6(Month(dataTmp), "0#", 0, 0)
                     If iCmpVig >= soPeriodo1 And iCmpVig <= soPeriodo2 Then
