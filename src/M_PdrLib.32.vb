@@ -209,10 +209,10 @@ CalculaFaixa:
             sbSql.Append("SELECT btfValorLimiteSup, btfFatorMultiplic, btfFatorDivisao, btfValorSoma, btfValorDeduzir, btfTeto, btfDias FROM BNF_TABELA_FAIXA  ")
             sbSql.Append(" WHERE btfCodEmpresa='" & Replace(sCodEmpresa, "'", "''") & "' ")
             sbSql.Append(" AND btfCodTabela='" & Replace(sCodTabela, "'", "''") & "'")
-            ' A zero flag takes start dates on or before the date. Any other value needs an exact
-            ' start date.
+            ' A zero flag takes the newest start date on or before the date. Any other value needs
+            ' an exact start date.
             If Val(iVigExata) = 0 Then
-                sbSql.Append(" AND btfDtInicVigencia<=" & oDll.CR_FormatData(CStr(vData), M_iClasseBD))
+                sbSql.Append(" AND btfDtInicVigencia=(SELECT MAX(btfDtInicVigencia) FROM BNF_TABELA_FAIXA WHERE btfCodEmpresa='" & Replace(sCodEmpresa, "'", "''") & "' AND btfCodTabela='" & Replace(sCodTabela, "'", "''") & "' AND btfDtInicVigencia<=" & oDll.CR_FormatData(CStr(vData), M_iClasseBD) & ")")
             Else
                 sbSql.Append(" AND btfDtInicVigencia=" & oDll.CR_FormatData(CStr(vData), M_iClasseBD))
             End If
@@ -258,9 +258,11 @@ CalculaFaixa:
             End If
             ' No rows for the company: retry once under company "000". No rows there either is
             ' treated as an error.
-            If sCodEmpresa <> FPG.CodEmpresa Then
+            If sCodEmpresa = "000" Then
                 GoTo TrataErro
             End If
+            rs.Close()
+            rs = Nothing
             sCodEmpresa = "000"
         Loop
         ' Deductions never yield a negative benefit.
