@@ -137,7 +137,7 @@ Partial Module M_PdrLib
 				' using the current culture.
 				dIniPeriodo = CDate(VB.Day(PES.dtIniAqs) & "/" & VB6Methods.Format6(VB.Month(CDate(dInicioJanela)), "0#", 0, 0) & "/" & VB.Year(dInicioJanela)).ToString("dd/MM/yyyy")
 			Else
-				dIniPeriodo = CDate(VB.Day(PES.dtIniAqs) & "/" & VB6Methods.Format6(VB.Month(DateAdd("m", -1, dInicioJanela)), "0#", 0, 0) & "/" & VB.Year(DateAdd("m", -1, dInicioJanela))).ToString("dd/MM/yyyy")
+				dIniPeriodo = CDate(Math.Min(VB.Day(PES.dtIniAqs), oDll.CR_fUltimoDiaMes(CShort(VB.Month(DateAdd("m", -1, dInicioJanela))), CShort(VB.Year(DateAdd("m", -1, dInicioJanela))))) & "/" & VB6Methods.Format6(VB.Month(DateAdd("m", -1, dInicioJanela)), "0#", 0, 0) & "/" & VB.Year(DateAdd("m", -1, dInicioJanela))).ToString("dd/MM/yyyy")
 			End If
 
 			iContadorDias = 0
@@ -177,7 +177,7 @@ Partial Module M_PdrLib
 				End If
 
 				dIniPeriodo = DateAdd("m", 1, dIniPeriodo)
-				dCompAi = CDate(VB.Day(PES.dtIniAqs) & "/" & VB6Methods.Format6(VB.Month(CDate(dIniPeriodo)), "0#", 0, 0) & "/" & VB.Year(CDate(dIniPeriodo))).ToString("dd/MM/yyyy")
+				dCompAi = CDate(Math.Min(VB.Day(PES.dtIniAqs), oDll.CR_fUltimoDiaMes(CShort(VB.Month(CDate(dIniPeriodo))), CShort(VB.Year(CDate(dIniPeriodo))))) & "/" & VB6Methods.Format6(VB.Month(CDate(dIniPeriodo)), "0#", 0, 0) & "/" & VB.Year(CDate(dIniPeriodo))).ToString("dd/MM/yyyy")
 			Loop
 
 			'****************************************************************
