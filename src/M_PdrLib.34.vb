@@ -114,7 +114,7 @@ Partial Module M_PdrLib
             If Day(PES.dtIniAqs) <= Day(dtRes) Then
                 dtD1 = CDate(Day(PES.dtIniAqs) & "/" & Format6(Month(dtRes), "0#", 0, 0) & "/" & Year(dtRes)).ToString("dd/MM/yyyy")
             Else
-                dtD1 = CDate(Day(PES.dtIniAqs) & "/" & Format6(Month(DateAdd("m", -1, dtRes)), "0#", 0, 0) & "/" & Year(DateAdd("m", -1, dtRes))).ToString("dd/MM/yyyy")
+                dtD1 = CDate(Math.Min(Day(PES.dtIniAqs), CInt(oDll.CR_fUltimoDiaMes(Month(DateAdd("m", -1, dtRes)), Year(DateAdd("m", -1, dtRes))))) & "/" & Format6(Month(DateAdd("m", -1, dtRes)), "0#", 0, 0) & "/" & Year(DateAdd("m", -1, dtRes))).ToString("dd/MM/yyyy")
             End If
 
             iCont = 0
@@ -150,7 +150,7 @@ Partial Module M_PdrLib
                     End If
                 End If
                 dtD1 = DateAdd("m", 1, dtD1)
-                dtD4 = CDate(Day(PES.dtIniAqs) & "/" & Format6(Month(dtD1), "0#", 0, 0) & "/" & Year(dtD1)).ToString("dd/MM/yyyy")
+                dtD4 = CDate(Math.Min(Day(PES.dtIniAqs), CInt(oDll.CR_fUltimoDiaMes(Month(dtD1), Year(dtD1)))) & "/" & Format6(Month(dtD1), "0#", 0, 0) & "/" & Year(dtD1)).ToString("dd/MM/yyyy")
             Loop
 
             dtD3 = rs.Fields.Item("hafDataFimEstabil").Value
