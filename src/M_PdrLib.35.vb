@@ -93,11 +93,11 @@ Partial Module M_PdrLib
 
             ' Finds the last acquisition-day anniversary on or before the reference date (day 10,
             ' reference 05/06 gives 10/05). The string is day first, so CDate needs a day-first
-            ' culture. A day the month lacks, such as 31 in June, raises an error.
+            ' culture. A day the month lacks, such as 31 in June, falls on that month's last day.
             If Day(PES.dtIniAqs) <= Day(vDtAux) Then
                 vDtAux2 = CDate(CStr(Day(PES.dtIniAqs)) & "/" & VB6Methods.Format6(Month(vDtAux), "0#", 0, 0) & "/" & Year(vDtAux)).ToString("dd/MM/yyyy")
             Else
-                vDtAux2 = CDate(CStr(Day(PES.dtIniAqs)) & "/" & VB6Methods.Format6(Month(DateAdd("m", -1, vDtAux)), "0#", 0, 0) & "/" & Year(DateAdd("m", -1, vDtAux))).ToString("dd/MM/yyyy")
+                vDtAux2 = CDate(CStr(Math.Min(Day(PES.dtIniAqs), CInt(oDll.CR_fUltimoDiaMes(Month(DateAdd("m", -1, vDtAux)), Year(DateAdd("m", -1, vDtAux)))))) & "/" & VB6Methods.Format6(Month(DateAdd("m", -1, vDtAux)), "0#", 0, 0) & "/" & Year(DateAdd("m", -1, vDtAux))).ToString("dd/MM/yyyy")
             End If
 
             rc = 0
@@ -138,8 +138,8 @@ Partial Module M_PdrLib
 
                 vDtAux2 = DateAdd("m", 1, vDtAux2)
                 ' The next start is rebuilt on the acquisition day, not taken from the month-added
-                ' date.
-                svDtFimAviso = CDate(CStr(Day(PES.dtIniAqs)) & "/" & VB6Methods.Format6(Month(vDtAux2), "0#", 0, 0) & "/" & Year(vDtAux2)).ToString("dd/MM/yyyy")
+                ' date; in a shorter month it falls on that month's last day.
+                svDtFimAviso = CDate(CStr(Math.Min(Day(PES.dtIniAqs), CInt(oDll.CR_fUltimoDiaMes(Month(vDtAux2), Year(vDtAux2))))) & "/" & VB6Methods.Format6(Month(vDtAux2), "0#", 0, 0) & "/" & Year(vDtAux2)).ToString("dd/MM/yyyy")
 
             Loop
 
