@@ -194,11 +194,11 @@ Partial Module M_PdrLib
         ' The acquisition month starts on the day of PES.dtIniAqs, in the base date's month, or in
         ' the previous month when that day falls after the base day. For example, start day 10 and
         ' base 05/04 give 10/03. The string is read back by CDate, so it needs a day-first
-        ' culture. A start day the month lacks, such as 31 in April, goes to C0065_Err.
+        ' culture. A start day the month lacks, such as 31 in April, falls on that month's last day.
         If Day(CDate(PES.dtIniAqs)) <= Day(CDate(dInicio)) Then
             dtMesAq1 = CDate(CStr(Day(CDate(PES.dtIniAqs))) & "/" & Format6(Month(CDate(dInicio)), "0#", 0, 0) & "/" & CStr(Year(CDate(dInicio)))).ToString("dd/MM/yyyy")
         Else
-            dtMesAq1 = CDate(CStr(Day(CDate(PES.dtIniAqs))) & "/" & Format6(Month(DateAdd("m", -1, dInicio)), "0#", 0, 0) & "/" & CStr(Year(DateAdd("m", -1, dInicio)))).ToString("dd/MM/yyyy")
+            dtMesAq1 = CDate(CStr(Math.Min(Day(CDate(PES.dtIniAqs)), CInt(oDll.CR_fUltimoDiaMes(Month(DateAdd("m", -1, dInicio)), Year(DateAdd("m", -1, dInicio)))))) & "/" & Format6(Month(DateAdd("m", -1, dInicio)), "0#", 0, 0) & "/" & CStr(Year(DateAdd("m", -1, dInicio)))).ToString("dd/MM/yyyy")
         End If
         i = 0
         ' >= lets a planned date equal to the base date still enter once. The termination loop
@@ -228,7 +228,8 @@ Partial Module M_PdrLib
             End If
 
             dtMesAq1 = DateAdd("m", 1, dtMesAq1)
-            vInd = CDate(CStr(Day(CDate(PES.dtIniAqs))) & "/" & Format6(Month(CDate(dtMesAq1)), "0#", 0, 0) & "/" & CStr(Year(CDate(dtMesAq1)))).ToString("dd/MM/yyyy")
+            vInd = DateSerial(Year(CDate(dtMesAq1)), Month(CDate(dtMesAq1)), Math.Min(Day(CDate(PES.dtIniAqs)), Date.DaysInMonth(Year(CDate(dtMesAq1)), Month(CDate(dtMesAq1))))).ToString("dd/MM/yyyy")
+            dtMesAq1 = vInd
         Loop
 
         '======================================================================================
