@@ -166,7 +166,7 @@ Partial Module M_PdrLib
             ' the day first.
             vData3 = CDate(CStr(Day(PES.dtIniAqs)) & "/" & VB6Methods.Format6(Month(vDtRef), "0#", 0, 0) & "/" & Year(vDtRef)).ToString("dd/MM/yyyy")
         Else
-            vData3 = CDate(CStr(Day(PES.dtIniAqs)) & "/" & VB6Methods.Format6(Month(DateAdd("m", -1, vDtRef)), "0#", 0, 0) & "/" & Year(DateAdd("m", -1, vDtRef))).ToString("dd/MM/yyyy")
+            vData3 = CDate(CStr(Math.Min(CInt(Day(PES.dtIniAqs)), CInt(oDll.CR_fUltimoDiaMes(Month(DateAdd("m", -1, vDtRef)), Year(DateAdd("m", -1, vDtRef)))))) & "/" & VB6Methods.Format6(Month(DateAdd("m", -1, vDtRef)), "0#", 0, 0) & "/" & Year(DateAdd("m", -1, vDtRef))).ToString("dd/MM/yyyy")
         End If
 
         iCont1 = 0
@@ -197,7 +197,8 @@ Partial Module M_PdrLib
                 End If
             End If
             vData3 = DateAdd("m", 1, vData3)
-            vData2 = CDate(CStr(Day(PES.dtIniAqs)) & "/" & VB6Methods.Format6(Month(vData3), "0#", 0, 0) & "/" & Year(vData3)).ToString("dd/MM/yyyy")
+            vData2 = CDate(CStr(Math.Min(CInt(Day(PES.dtIniAqs)), CInt(oDll.CR_fUltimoDiaMes(Month(vData3), Year(vData3))))) & "/" & VB6Methods.Format6(Month(vData3), "0#", 0, 0) & "/" & Year(vData3)).ToString("dd/MM/yyyy")
+            vData3 = vData2
         Loop
 
         vData1 = vDtFimCarencia
