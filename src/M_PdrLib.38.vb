@@ -134,7 +134,7 @@ On Error GoTo Mtratar_erro
                         ' a day-first locale.
                         esnult_prox = CDate(CStr(Day(PES.dtIniAqs)) & "/" & VB6Methods.Format6(Month(data_inicio_rescisao), "0#", 0, 0) & "/" & CStr(Year(data_inicio_rescisao))).ToString("dd/MM/yyyy")
                     Else
-                        esnult_prox = CDate(CStr(Day(PES.dtIniAqs)) & "/" & VB6Methods.Format6(Month(DateAdd("m", -1, data_inicio_rescisao)), "0#", 0, 0) & "/" & CStr(Year(DateAdd("m", -1, data_inicio_rescisao)))).ToString("dd/MM/yyyy")
+                        esnult_prox = CDate(DateAdd("m", DateDiff("m", PES.dtIniAqs, data_inicio_rescisao) - 1, PES.dtIniAqs)).ToString("dd/MM/yyyy")
                     End If
                     i = 0
                     ' This counts the accrual months with at least 15 days up to the protected
@@ -162,8 +162,8 @@ On Error GoTo Mtratar_erro
                                 aqs_antecipa = aqs_antecipa + 1
                             End If
                         End If
-                        esnult_prox = DateAdd("m", 1, esnult_prox)
-                        esnult_atual = CDate(CStr(Day(PES.dtIniAqs)) & "/" & VB6Methods.Format6(Month(esnult_prox), "0#", 0, 0) & "/" & CStr(Year(esnult_prox))).ToString("dd/MM/yyyy")
+                        esnult_prox = DateAdd("m", DateDiff("m", PES.dtIniAqs, esnult_prox) + 1, PES.dtIniAqs)
+                        esnult_atual = CDate(esnult_prox).ToString("dd/MM/yyyy")
                     Loop
 
                     'Verifica se existem dias de adquiridos
