@@ -88,7 +88,7 @@ Partial Module M_PdrLib
                 oAuxRefVig = CDate(Day(PES.dtIniAqs) & "/" & VB6Methods.Format6(Month(oAuxIniEst), "0#", 0, 0) & "/" & Year(oAuxIniEst)).ToString("dd/MM/yyyy")
             Else
                 'pelo menos inicia um contador de mes incompleto
-                oAuxRefVig = CDate(Day(PES.dtIniAqs) & Chr(47) & VB6Methods.Format6(Month(DateAdd("m", -1, oAuxIniEst)), "0#", 0, 0) & Chr(47) & Year(DateAdd("m", -1, oAuxIniEst))).ToString("dd/MM/yyyy")
+                oAuxRefVig = CDate(Math.Min(Day(PES.dtIniAqs), CInt(oDll.CR_fUltimoDiaMes(Month(DateAdd("m", -1, oAuxIniEst)), Year(DateAdd("m", -1, oAuxIniEst))))) & Chr(47) & VB6Methods.Format6(Month(DateAdd("m", -1, oAuxIniEst)), "0#", 0, 0) & Chr(47) & Year(DateAdd("m", -1, oAuxIniEst))).ToString("dd/MM/yyyy")
             End If
             i = 0
             ' ">= 0" still visits a period that begins on the end date. The calendar loop uses ">
@@ -116,8 +116,9 @@ Partial Module M_PdrLib
                 End If
                 oAuxRefVig = DateAdd("m", 1, oAuxRefVig)
                 ' Dates are built as day/month/year text for CDate. An anchor day missing from the
-                ' next month, such as 31 in April, raises an error and goes to TrataErro1.
-                oAuxIniVig = CDate(Day(PES.dtIniAqs) & Chr(47) & VB6Methods.Format6(Month(oAuxRefVig), "0#", 0, 0) & Chr(47) & Year(oAuxRefVig)).ToString("dd/MM/yyyy")
+                ' next month, such as 31 in April, is moved to that month's last day.
+                oAuxIniVig = CDate(Math.Min(Day(PES.dtIniAqs), CInt(oDll.CR_fUltimoDiaMes(Month(oAuxRefVig), Year(oAuxRefVig)))) & Chr(47) & VB6Methods.Format6(Month(oAuxRefVig), "0#", 0, 0) & Chr(47) & Year(oAuxRefVig)).ToString("dd/MM/yyyy")
+                oAuxRefVig = oAuxIniVig
             Loop
             'contador de meses
             oAuxFimEst = oAuxRs.Fields("cipDataFimEstabilidade").Value
