@@ -73,6 +73,7 @@ Partial Module M_PdrLib
         ' The connection reference is released once the rows are fetched. Its connection string is
         ' not used again until the second query.
         rsCodigo.ActiveConnection = Nothing
+        rConn.Close()
         rConn = Nothing
 
         'Mapeia os campos do resultado da query...
@@ -542,6 +543,7 @@ Partial Module M_PdrLib
         '#174
         rConn = New ADODB.Connection
         SetaConexaoPDR(rConn, M_iClasseBD, M_CnxString, True)
+        rsCodigo.Close()
         rsCodigo = Nothing
         rsCodigo = New ADODB.Recordset
         rsCodigo.ActiveConnection = rConn
@@ -571,6 +573,7 @@ Partial Module M_PdrLib
         oLinSrc = rsCodigo.Fields(10)
 
         rsCodigo.ActiveConnection = Nothing
+        rConn.Close()
         rConn = Nothing
 
         ' Having no remuneration code is not an error: the payroll code is already loaded, so the
@@ -958,6 +961,8 @@ Partial Module M_PdrLib
 Final:
         ' Exits through GoTo Final, such as error 1013 from a blank constant, keep whatever was
         ' already stored in the arrays. Only the error handler clears them.
+        If rsCodigo IsNot Nothing AndAlso rsCodigo.State <> ObjectStateEnum.adStateClosed Then rsCodigo.Close()
+        If rConn IsNot Nothing AndAlso rConn.State <> ObjectStateEnum.adStateClosed Then rConn.Close()
         rsCodigo = Nothing
 
         Exit Function
@@ -985,6 +990,8 @@ CatchM_fCarExec:
         vMemExec = Nothing
         vMemExecSec = Nothing
         vMemExecTer = Nothing
+        vMemExecQua = Nothing
+        vMemExecQui = Nothing
         ' Resume clears the pending error before the cleanup at Final.
         Resume Final
         Resume
