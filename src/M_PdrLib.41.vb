@@ -127,7 +127,7 @@ Retorno3:
 		BVR(iArg3).Num = iUltimoDiaMesIni
 		
 Sair: 
-		If Not (RSCalend Is Nothing) Then
+		If Not (RSCalend Is Nothing) AndAlso RSCalend.State = ADODB.ObjectStateEnum.adStateOpen Then
 			RSCalend.Close()
 		End If
 		RSCalend = Nothing
@@ -183,7 +183,7 @@ MontaVetor:
 		Next d
 		
 		If iMesFim - iMes Then
-			For d = 1 To Day(F_dFimPesq)
+			For d = 1 To Day(DtFim)
 				M_iVetor(1, d) = 0
 			Next d
 		End If
@@ -201,6 +201,7 @@ MontaVetor:
 		SSQL.Append(" AND " & oDll.CR_FormatData(DtFim, M_iClasseBD))
 		SSQL.Append(" ORDER BY HC.Dia ASC")
 		
+		RSCalend.Close()
 		RSCalend = goCnxA.Execute(SSQL.ToString())
 		
 		Dim TipoOcor = RSCalend.Fields(0)
@@ -234,6 +235,7 @@ MontaVetor:
 		SSQL.Append(" AND Dia BETWEEN " & oDll.CR_FormatData(DtIni, M_iClasseBD))
 		SSQL.Append(" AND " & oDll.CR_FormatData(DtFim, M_iClasseBD))
 		
+		RSCalend.Close()
 		RSCalend = goCnxA.Execute(SSQL.ToString())
 		
 		While RSCalend.EOF = False
@@ -256,6 +258,7 @@ LeAfastamentos:
 		SSQL.Append(" AND (hafDataRetorno is Null or hafDataRetorno >=" & oDll.CR_FormatData(DtIni, M_iClasseBD) & ")")
 		SSQL.Append(" ORDER BY hafDataInicioAfast ASC")
 		
+		RSCalend.Close()
 		RSCalend = goCnxA.Execute(SSQL.ToString())
 		
 		Dim TipoAfast = RSCalend.Fields(0)
@@ -311,9 +314,9 @@ MarcaPeriodoVT:
 				End If
 			Next iDia
 		Else
-			' A single-month leave goes to row 0 only when its month matches the month of
-			' FPG.DtIniVigOrig.
-			If Month(FPG.DtIniVigOrig) = Month(InicioPeriodoVT) Then
+			' A single-month leave goes to row 0 only when its month matches the start month of
+			' the period.
+			If iMes = Month(InicioPeriodoVT) Then
 				x = 0
 			Else
 				x = 1
