@@ -41,6 +41,7 @@ Partial Module M_PdrLib
                     lTotAtrasos = RdoInt.Fields("Soma").Value
                 End If
             End If
+            RdoInt.Close()
         End If
 
         If idFaltas = 1 Then
@@ -61,6 +62,7 @@ Partial Module M_PdrLib
                     lTotFaltas = RdoInt.Fields("Soma").Value
                 End If
             End If
+            RdoInt.Close()
         End If
     End Sub
 
@@ -143,6 +145,8 @@ Partial Module M_PdrLib
                 M_DiaFechaApurFaltas = 0
             End If
 
+            rdoParam.Close()
+            rdoParam = Nothing
             rdoParam = goCnxA.Execute("SELECT * FROM CPA_PARAMETRO WHERE CodEmpresa = '000' AND Codigo = " & 35)
             If Not rdoParam.EOF Then
                 If IsDBNull(rdoParam.Fields("Valor").Value) Then
@@ -273,6 +277,8 @@ L1:
 
             SQL.Clear()
             SQL.Append("SELECT * FROM CPA_PARAMETRO WHERE CodEmpresa = '000' AND Codigo = " & 35)
+            rdoParam.Close()
+            rdoParam = Nothing
 
             rdoParam = goCnxA.Execute(SQL.ToString)
 
