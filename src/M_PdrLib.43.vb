@@ -72,6 +72,7 @@ Partial Module M_PdrLib
         End If
         '
         If IsDate(sDataAtual) Then
+            rsDado.Close()
             sComando.Clear()
             sComando.Append("SELECT plpInicPerAquisitivo, plpFimPerAquisitivo ")
             sComando.Append(" FROM PROGRAMACAO_LIC_PREMIO ")
@@ -110,7 +111,7 @@ Partial Module M_PdrLib
                             ' Februaries before the last month of the absence are tested here; the
                             ' last month is tested against the return date below.
                             If Month(sMesesLP) = 2 And iContaAnos + 1 < iContaMeses Then
-                                If IsDate("29/02" & Year(sMesesLP)) Then
+                                If IsDate("29/02/" & Year(sMesesLP)) Then
                                     iDiasDesconsLP = iDiasDesconsLP + 1
                                 End If
                             End If
@@ -150,6 +151,7 @@ Partial Module M_PdrLib
                     iContaPeriodos = iContaPeriodos + 1
                 End While
             Else
+                rsDado.Close()
                 sComando.Clear()
                 sComando.Append("SELECT * ")
                 sComando.Append(" FROM PROGRAMACAO_LIC_PREMIO ")
@@ -178,7 +180,7 @@ Partial Module M_PdrLib
                         For iContaAnos = 0 To iContaMeses - 1
                             sMesesLP = DateAdd("m", iContaAnos, CDate(AfaLP.DataAfastamento))
                             If Month(sMesesLP) = 2 And iContaAnos + 1 < iContaMeses Then
-                                If IsDate("29/02" & Year(sMesesLP)) Then
+                                If IsDate("29/02/" & Year(sMesesLP)) Then
                                     iDiasDesconsLP = iDiasDesconsLP + 1
                                 End If
                             End If
@@ -253,7 +255,7 @@ Partial Module M_PdrLib
 Finaliza:
         ' This runs on both the normal and the error path, so a failure leaves only the results
         ' stored before it.
-        If Not rsDado Is Nothing Then rsDado.Close()
+        If Not rsDado Is Nothing AndAlso rsDado.State = ADODB.ObjectStateEnum.adStateOpen Then rsDado.Close()
         rsDado = Nothing
         Exit Sub
         '
