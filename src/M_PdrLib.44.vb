@@ -87,9 +87,10 @@ Partial Module M_PdrLib
         Sql.Append("SELECT gpsValorIncorporacao FROM GRATIF_PESSOA")
         Sql.Append(" WHERE gpsCodPessoa=" & PES.lCodPess)
         Sql.Append(" AND gpsIncorporaFuncao = 1") '---- Função incorporada
-        ' Only incorporations dated on or after the period start are read. Null values are
+        ' Only incorporations dated on or before the period end are read. Null values are
         ' skipped.
-        Sql.Append(" AND gpsDataIncorporacao >= " & oDll.CR_FormatData(dDataIniVigencia, M_iClasseBD))
+        Sql.Append(" AND gpsDataIncorporacao <= " & oDll.CR_FormatData(dDataFimVigencia, M_iClasseBD))
+        Rst.Close()
         Rst = goCnxA.Execute(Sql.ToString)
         oInicioIncorp = Rst.Fields(0)
 
@@ -117,6 +118,7 @@ Partial Module M_PdrLib
             Sql.Append(" AND (" & "DataDesignacao <= " & oDll.CR_FormatData(dDataFimVigencia, M_iClasseBD))
             Sql.Append(" AND (" & "DataDispensa is null OR " & "DataDispensa >= " & oDll.CR_FormatData(dDataIniVigencia, M_iClasseBD) & "))")
 
+            Rst.Close()
             Rst = goCnxA.Execute(Sql.ToString)
             oTitular = Rst.Fields(0)
             oDataDesig = Rst.Fields(1)
@@ -189,6 +191,7 @@ Partial Module M_PdrLib
                             iDiasSalario = If(iDiasSalario <= 30, iDiasSalario, 30)
 
                         End If
+                        oRstF.Close()
 
                     End If
 
@@ -210,7 +213,7 @@ Partial Module M_PdrLib
         End If
 
 EndRtn:
-        If Not Rst Is Nothing Then Rst.Close()
+        If Not Rst Is Nothing AndAlso Rst.State = ADODB.ObjectStateEnum.adStateOpen Then Rst.Close()
         Rst = Nothing
         Exit Sub
 
@@ -264,6 +267,7 @@ TratarErro:
         Dim iCompetIni As Integer
 
         While Not Rst.EOF
+            iCompetIni = 0
             '---- Determina a primeira parcela do adiantamento
             If Not IsDBNull(oCompetIni.Value) Then
                 ' The leading "0" turns an empty value into 0 instead of a conversion error.
@@ -278,8 +282,8 @@ TratarErro:
 
             Dim dDataIniPer As Date
 
-            dDataIniPer = oDll.CR_fExtendCompetencia(CStr(iCompetBasePesq))
-            ' The end is the current competence's date moved forward by the installment count, so
+            dDataIniPer = oDll.CR_fExtendCompetencia(CStr(iCompetIni))
+            ' The end is the first installment's date moved forward by the installment count, so
             ' 6 installments from month 01 gives month 07.
             dDataIniPer = DateAdd("M", CDbl(oNroParc.Value), dDataIniPer)
 

@@ -120,7 +120,8 @@ Public Class BuiltinComandos2Tests
         Executa("B083", 830)
         Assert.Equal(0, M_PdrLib.BRB(830).Campo(0))
         Assert.Equal(1700, M_PdrLib.BRB(830).Campo(1))
-        Assert.Equal(450, M_PdrLib.BRB(831).Campo(1))
+        ' Incorporations begun by the period end: 100 from 01/05/2023 and 450 from 10/03/2024.
+        Assert.Equal(550, M_PdrLib.BRB(831).Campo(1))
 
         ' Advance starting 02/2024 in 3 installments: 03/2024 is inside.
         Executa("B084", 840)
