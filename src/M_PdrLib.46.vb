@@ -199,7 +199,7 @@ L_0007:
         oCampo1 = rc.Fields(1)
         oCampo2 = rc.Fields(2)
         oCampo3 = rc.Fields(3)
-        If rc.EOF Then Exit Function
+        If rc.EOF Then GoTo L_Erro
         Do While Not rc.EOF()
             sCodFolhaFinan = oCampo1.Value
             sDtInicVig = oCampo2.Value
