@@ -916,6 +916,14 @@ GeraVtExit:
 			oRST.Close()
 		End If
 		oRST = Nothing
+		If Not (rs Is Nothing) Then
+			rs.Close()
+		End If
+		rs = Nothing
+		If Not (rsVT Is Nothing) Then
+			rsVT.Close()
+		End If
+		rsVT = Nothing
 		Exit Function
 
 		' Tratamento de erros
