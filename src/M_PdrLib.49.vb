@@ -131,12 +131,14 @@ Partial Module M_PdrLib
             vSql.Clear()
             vSql.Append("SELECT sitDataInicio, sitDataFim FROM SITUACAO_PESSOA WHERE")
             vSql.Append(" sitCodPessoa=" & PES.lCodPess)
-            vSql.Append(" AND (sitCodSituacao <> '1' OR sitCodSituacao <> '3')")
+            vSql.Append(" AND (sitCodSituacao <> '1' AND sitCodSituacao <> '3')")
             vSql.Append(" AND sitDataInicio <= " & oDll.CR_FormatData(vDataAte, M_iClasseBD))
             vSql.Append(" AND (sitDataFim >=" & oDll.CR_FormatData(vDataDe, M_iClasseBD))
             vSql.Append(" OR sitDataFim is Null)")
             vSql.Append(" ORDER BY sitDataInicio ASC")
 
+            rs.Close()
+            rs = Nothing
             rs = goCnxA.Execute(vSql.ToString())
 
             rsSit1 = rs.Fields(0)
@@ -387,6 +389,7 @@ TrataErro0:
         Dim vSomaUsoFerias As Integer = 0
 
         Do While Not rs.EOF
+            vSomaUsoFerias = 0
             ' The deduction starts at prfAdtoCompetIniDesc when it is filled and not zero;
             ' otherwise it starts at the year and month of the vacation start.
             If Not IsDBNull(rsAdtoCompetIniDesc.Value) Then
@@ -399,7 +402,8 @@ TrataErro0:
 
             ' The end competência is exclusive. For example, start 202403 with 3 instalments gives
             ' 202406, so 202403, 202404 and 202405 match.
-            vSomaCompetFerias = vSomaUsoFerias + Val(rsAdtoNroParcelas.Value)
+            Dim vDataFimDesc As Date = DateSerial(vSomaUsoFerias \ 100, (vSomaUsoFerias Mod 100) + Val(rsAdtoNroParcelas.Value), 1)
+            vSomaCompetFerias = Year(vDataFimDesc) * 100 + Month(vDataFimDesc)
 
             If (iCompetencia >= vSomaUsoFerias And iCompetencia < vSomaCompetFerias) Then
                 ' Rows come newest acquisition period first, and the first row whose range holds
@@ -551,6 +555,8 @@ TrataErro:
         vSql.Append(" AND Dia BETWEEN " & oDll.CR_FormatData(pDtInicio, M_iClasseBD))
         vSql.Append(" AND " & oDll.CR_FormatData(pDtFim, M_iClasseBD))
 
+        Rs.Close()
+        Rs = Nothing
         Rs = goCnxA.Execute(vSql.ToString())
 
         If Not Rs.EOF Then
@@ -565,6 +571,8 @@ TrataErro:
         End If
 
 TrataSaida:
+
+        If Not Rs Is Nothing Then Rs.Close()
 
         Rs = Nothing
 
