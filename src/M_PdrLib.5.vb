@@ -74,7 +74,7 @@ Partial Module M_PdrLib
         If pConstante.Trim = "" Then Exit Sub
         'Caso tenha a primeira constante montada
         If tfv_i = 0 Then
-            TFVHdr(tfv_i).CodTab = pConstante
+            TFVHdr(tfv_i).CodTab = Trim(pConstante)
             TFVHdr(tfv_i).CodEmp = ""
             TFVHdr(tfv_i).DataVig = ""
             TFVHdr(tfv_i).Link = -1 'pois é uma referencia para os elementos calculados
@@ -127,7 +127,7 @@ Partial Module M_PdrLib
         SQL.Append(" ,TIPO_AFASTAMENTO")
         SQL.Append(" WHERE hafTipoAfastamento=tafTipoAfastamento")
         SQL.Append(" AND (tafAfetaFerias=1 OR tafAfetaFerias=3)")
-        SQL.Append(" AND hafCodPessoa=" & PES.lCodPess)
+        SQL.Append(" AND hafCodPessoa=" & pCodPessoa)
         ' These bounds select absences overlapping the period. An absence with no return date
         ' counts as still open.
         SQL.Append(" AND hafDataInicioAfast <= " & oDll.CR_FormatData(pDtFim, M_iClasseBD))
@@ -144,6 +144,7 @@ Partial Module M_PdrLib
 
         M_f76GetDtRetornoAfast = sResult
 Exit_Function:
+        If Not rsHist Is Nothing Then rsHist.Close()
         rsHist = Nothing
         Exit Function
 Trata_Erro:
@@ -193,6 +194,7 @@ Trata_Erro:
         ' True only means the query completed. After an error the function returns False.
         M_f77GetCidReincidente = True
 Exit_Function:
+        If Not rsHist Is Nothing Then rsHist.Close()
         rsHist = Nothing
         Exit Function
 Trata_Erro:
