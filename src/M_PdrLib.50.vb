@@ -66,6 +66,7 @@ Partial Module M_PdrLib
                 fi_Dias = oRs.Fields("c").Value
             End If
         End If
+        oRs.Close()
         sSQL.Clear()
         sSQL.Append("select COUNT(CodEmpresa) as Tot from FILIAL_CALENDARIO")
         sSQL.Append(" where CodEmpresa = '" & Replace(FPG.CodEmpresa, "'", "''") & "'")
@@ -91,6 +92,7 @@ Partial Module M_PdrLib
         End If
 
 Fim:
+        If oRs IsNot Nothing AndAlso oRs.State = ADODB.ObjectStateEnum.adStateOpen Then oRs.Close()
         oRs = Nothing
         ' The function always returns fi_Dias, not the value from M_fMsgErro, so every error path
         ' hands back 0.
