@@ -100,7 +100,7 @@ L1702:
                                 FER.dtFimAqs = mDefinirFimPerAqs
                             End If
                         Else
-                            lSusp = M_f77VerifSuspContr(PES.lCodPess, CStr(DateAdd("yyyy", 1, FER.dtIniAqs)), CStr(DateAdd("d", -1, DateAdd("yyyy", 1, FER.dtIniAqs))))
+                            lSusp = M_f77VerifSuspContr(PES.lCodPess, CStr(DateAdd("yyyy", 1, FER.dtIniAqs)), CStr(DateAdd("d", -1, DateAdd("yyyy", 2, FER.dtIniAqs))))
                         End If
                     Else 'QUANDO NÃO EXISTE PERÍODO AQUISITIVO FECHADO
                         lSusp = M_f77VerifSuspContr(PES.lCodPess, FER.dtIniAqs, CStr(DateAdd("d", -1, DateAdd("yyyy", 1, FER.dtIniAqs))))
@@ -144,7 +144,7 @@ L1704:
                             lAvos = 12
                         End If
                     End If
-                    lSusp = M_f77VerifSuspContr(PES.lCodPess, FER.dtIniAqs, CStr(DateAdd("d", -1, DateAdd("yyyy", 1, FER.dtFimAqs))))
+                    lSusp = M_f77VerifSuspContr(PES.lCodPess, FER.dtIniAqs, CStr(DateAdd("d", -1, DateAdd("yyyy", 1, FER.dtIniAqs))))
                     pilha.Push(6)
                     GoTo L1713
                 End If
@@ -220,7 +220,7 @@ L1713:
                 If .Retorno <> 0 Then
                     lMaxRubr = 0.5
                 Else
-                    lMaxRubr = CShort(.Valor)
+                    lMaxRubr = CDbl(.Valor)
                     ' Values above 1 are read as percentages, so 50 becomes 0.50. A zero value
                     ' becomes 1, which removes the whole entitlement once the absence
                     ' threshold is passed.
