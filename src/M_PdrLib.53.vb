@@ -108,12 +108,12 @@ Partial Module M_PdrLib
 						If VB.Day(CDate(dDtIniPer2)) > VB.Day(CDate(RSC.dtFimAvi)) Then
 							iNumDias = CShort(iNumDias - 1)
 						End If
-						' Negative counts are clamped before the absence months are taken off.
-						If iNumDias < 0 Then iNumDias = 0
+						' Negative counts are clamped after the absence months are taken off.
 						If iMesesAfastados > 0 Then
 							'DADOS DO AFASTAMENTO
 							iNumDias = CShort(iNumDias - iMesesAfastados)
 						End If
+						If iNumDias < 0 Then iNumDias = 0
 
 						If iNumDias > 12 Then iNumDias = 12
 					End If
@@ -241,6 +241,7 @@ Partial Module M_PdrLib
 				sSql.Append(" AND plpInicPerAquisitivo >= " & oDll.CR_FormatData(CStr(CDate(dDtIniPer2)), M_iClasseBD))
 				sSql.Append(" ORDER BY plpInicPerAquisitivo ASC")
 
+				RSct.Close()
 				RSct = goCnxA.Execute(sSql.ToString, , 0)
 
 				lIndice = 1
@@ -289,11 +290,11 @@ Partial Module M_PdrLib
 						If VB.Day(CDate(dDtIniPer2)) > VB.Day(CDate(RSC.dtFimAvi)) Then
 							iNumDias = CShort(iNumDias - 1)
 						End If
-						If iNumDias < 0 Then iNumDias = 0
 						If iMesesAfastados > 0 Then
 							'DADOS DO AFASTAMENTO
 							iNumDias = CShort(iNumDias - iMesesAfastados)
 						End If
+						If iNumDias < 0 Then iNumDias = 0
 
 						If iNumDias > 12 Then iNumDias = 12
 					Else
@@ -437,11 +438,11 @@ Partial Module M_PdrLib
 				End While
 			End If
 		Else
-			Exit Sub
+			GoTo Sai
 		End If
 
 Sai:
-		If Not RSct Is Nothing Then RSct.Close()
+		If Not RSct Is Nothing AndAlso RSct.State = ADODB.ObjectStateEnum.adStateOpen Then RSct.Close()
 		RSct = Nothing
 		Exit Sub
 
