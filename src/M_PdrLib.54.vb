@@ -83,6 +83,7 @@ Erro_fBuscaInicioPerAqsLP:
             csql.Append(" FROM PROGRAMACAO_LIC_PREMIO ")
             csql.Append(" WHERE plpCodPessoa = " & pCodPessoa)
             csql.Append(" ORDER BY plpFimPerAquisitivo DESC")
+            prs.Close()
             prs = goCnxA.Execute(csql.ToString)
             sInicio = ""
             If Not prs.EOF Then
@@ -110,6 +111,7 @@ Erro_fBuscaInicioPerAqsLP:
                     csql.Append(" WHERE plpCodPessoa = " & pCodPessoa)
                     csql.Append(" AND plpInicPerAquisitivo <= " & oDll.CR_FormatData(dFimPerAqLP, M_iClasseBD))
                     csql.Append(" ORDER BY plpInicPerAquisitivo DESC")
+                    prs.Close()
                     prs = goCnxA.Execute(csql.ToString)
                     Do While prs.EOF = False
                         ' When the newest row is not the stored start itself, it already counts as
@@ -138,7 +140,7 @@ Erro_fBuscaInicioPerAqsLP:
         fEnquadraPeriodoLP = sInicio
 
 Sair_fEnquadraPeriodoLP:
-        If Not prs Is Nothing Then prs.Close()
+        If Not prs Is Nothing AndAlso prs.State = ADODB.ObjectStateEnum.adStateOpen Then prs.Close()
         prs = Nothing
 
         Exit Function
@@ -180,11 +182,14 @@ Erro_fEnquadraPeriodoLP:
             csql.Append(" WHERE plpCodPessoa= " & pCodPessoa)
             csql.Append(" AND plpTipoLicenca = 7")
             csql.Append(" AND plpStatus = 6")
+            rs.Close()
             rs = goCnxA.Execute(csql.ToString)
             If Not rs.EOF Then
                 ExisteHistRescLP = True
             End If
         End If
+        rs.Close()
+        rs = Nothing
     End Function
     ''' <summary>
     ''' Deletes the same records ExisteHistRescLP looks for, for the current person, so the filters
@@ -305,6 +310,7 @@ Erro_fEnquadraPeriodoLP:
             Else
                 M_DiaFechaApurFaltas = 0
             End If
+            rsTmp.Close()
             rsTmp = goCnxA.Execute("SELECT * FROM CPA_PARAMETRO WHERE CodEmpresa = '000' AND Codigo = " & 35)
             If Not rsTmp.EOF Then
                 If IsDBNull(rsTmp.Fields("Valor").Value) Then
@@ -332,10 +338,10 @@ Erro_fEnquadraPeriodoLP:
             ' The period ends on the closing day of the vigency end month and starts the day after
             ' the same day one month earlier. Closing day 20 with an end in June 2015 gives
             ' 21/05/2015 to 20/06/2015.
-            dtFim = Format6(Format6(M_DiaFechaApurFaltas, "0#") & _
+            dtFim = Format6(Format6(System.Math.Min(CInt(M_DiaFechaApurFaltas), Date.DaysInMonth(Year(FPG.DtFimVigOrig), Month(FPG.DtFimVigOrig))), "0#") & _
                         "/" & Format6(Month(FPG.DtFimVigOrig), "0#") & _
                         "/" & Year(FPG.DtFimVigOrig), Nothing)
-            dtInicio = DateAdd("d", 1, DateAdd("m", -1, dtFim))
+            dtInicio = DateAdd("d", 1 + M_DiaFechaApurFaltas - Day(dtFim), DateAdd("m", -1, dtFim))
         End If
         'Testa se Não começa no Dia 01
         If M_PeriodoPonto <> 0 Then
@@ -404,7 +410,7 @@ Sair_Cmd:
         If Not rsAux Is Nothing Then rsAux.Close()
         rsAux = Nothing
 
-        If Not rsTmp Is Nothing Then rsTmp.Close()
+        If Not rsTmp Is Nothing AndAlso rsTmp.State = ADODB.ObjectStateEnum.adStateOpen Then rsTmp.Close()
         rsTmp = Nothing
 
         Exit Sub
@@ -454,11 +460,16 @@ Erro_Cmd:
             ' The Field is taken once, and ADO's Field follows the current row as MoveNext
             ' advances. A null ipdValor makes the addition fail, and with no handler here the
             ' error reaches c0098's handler.
-            fld = rs.Fields(0)
-            Do While Not rs.EOF
-                dbTotParcelas += fld.Value
-                rs.MoveNext()
-            Loop
+            Try
+                fld = rs.Fields(0)
+                Do While Not rs.EOF
+                    dbTotParcelas += fld.Value
+                    rs.MoveNext()
+                Loop
+            Finally
+                rs.Close()
+                rs = Nothing
+            End Try
         Else
             dbTotParcelas = 0
         End If
@@ -526,6 +537,8 @@ Erro_Cmd:
                 rsOcorrencia.MoveNext()
             Loop
         End If
+        rsOcorrencia.Close()
+        rsOcorrencia = Nothing
         Return QtdeDias
     End Function
  
