@@ -66,6 +66,8 @@ Partial Module M_PdrLib
     End If
 
 
+    If Not Rst Is Nothing Then Rst.Close()
+    Rst = Nothing
     sFunc = "Situação: set dos dados"
 
     ' For termination the status starts and ends on the termination date, with zero balance and
@@ -106,6 +108,8 @@ Partial Module M_PdrLib
         bExisteSit = True
         sCdSitLanc = Rst("sitCodSituacao").Value
       End If
+      Rst.Close()
+      Rst = Nothing
     End If
     '---------------------------------------------------------------------
 
@@ -127,6 +131,8 @@ Partial Module M_PdrLib
     Else
       bExisteLogCalc = True
     End If
+    Rst.Close()
+    Rst = Nothing
 
     If pTpFolha = 2 Then 'férias
       'Verifica se período aquisitivo já existe
@@ -141,6 +147,7 @@ Partial Module M_PdrLib
       Else
         bExistePerAquis = True
       End If
+      Rst.Close()
       Rst = Nothing
 
       'Verifica se período de fruição já existe, embasado no número e data do início do período aquisitivo
@@ -156,6 +163,7 @@ Partial Module M_PdrLib
       Else
         bExisteUsufruicao = True
       End If
+      Rst.Close()
       Rst = Nothing
 
       If FER.Licenca > 0 And BRD(50).Num = 1 Then
@@ -169,6 +177,7 @@ Partial Module M_PdrLib
         If Not Rst.EOF Then
           bExisteSitLic = True
         End If
+        Rst.Close()
       End If
     End If
 
@@ -207,6 +216,7 @@ Partial Module M_PdrLib
           BRD(72).Num = BRD(72).Num + iDiasExcl
         End If
 
+        Rst.Close()
         Rst = Nothing
       End If
     End If
