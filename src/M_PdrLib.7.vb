@@ -296,11 +296,15 @@ L1:
         'Para tanto, ele faz uma consulta simples tendo o nome da coluna no campo select
         '*********************************************************************************************
 
-        goCnxA.Execute("SELECT " & pColuna & " FROM " & pTabela)
+        Dim rs As ADODB.Recordset
+        rs = goCnxA.Execute("SELECT " & pColuna & " FROM " & pTabela)
 
         M_f77ExisteColunaTabela = True
 
 L0:
+        If Not rs Is Nothing Then rs.Close()
+        rs = Nothing
+
         Exit Function
 
 L1:
