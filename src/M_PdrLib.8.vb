@@ -258,7 +258,7 @@ BuscaHdr:
         SQLIn.Append(" finDtInicVigencia,fihDataPagto,finCodigoRubrica,")
         SQLIn.Append(" finValorReferencia,finValorMonetario")
         SQLIn.Append(" FROM FICHAFINANC_HEADER,FICHAFINANC_DETALHE ")
-        SQLIn.Append(" WHERE fihCodPessoa=" & PES.lCodPess)
+        SQLIn.Append(" WHERE fihCodPessoa=" & pCodPessoa)
         SQLIn.Append(" AND fihCodPessoa=finCodPessoa")
         SQLIn.Append(" AND fihDataCompet=finDataCompet")
         SQLIn.Append(" AND fihTipoFolha=finTipoFolha")
