@@ -55,6 +55,8 @@ Partial Module M_PdrLib
 
 
 L0:
+        If rs IsNot Nothing Then rs.Close()
+        rs = Nothing
         M_f76GetCargaHoraria = lClas
         Exit Function
 L1:
@@ -177,6 +179,7 @@ L1:
         End If
 
 L0:
+        If rs IsNot Nothing Then rs.Close()
         rs = Nothing
         Return result
 L1:
