@@ -332,7 +332,7 @@ ErroFuncao:
         If Day(CDate(pDtRescisao)) - Day(CDate(pDtPerAqs)) >= 0 Then
             vDtIniPeriodo = CDate(Format6(Day(CDate(pDtPerAqs)), "0#") & "/" & Format6(Month(CDate(pDtRescisao)), "0#") & "/" & Year(CDate(pDtRescisao))).ToString("dd/MM/yyyy")
         Else
-            vDtIniPeriodo = CDate(Format6(Day(CDate(pDtPerAqs)), "0#") & "/" & Format6(Month(DateAdd("m", -1, pDtRescisao)), "0#") & "/" & Year(DateAdd("m", -1, pDtRescisao))).ToString("dd/MM/yyyy")
+            vDtIniPeriodo = DateSerial(Year(DateAdd("m", -1, pDtRescisao)), Month(DateAdd("m", -1, pDtRescisao)), Math.Min(Day(CDate(pDtPerAqs)), Date.DaysInMonth(Year(DateAdd("m", -1, pDtRescisao)), Month(DateAdd("m", -1, pDtRescisao))))).ToString("dd/MM/yyyy")
         End If
 
         ' Counted as in M_f77AvosAvPrevio, with the termination date as day one.
@@ -487,6 +487,7 @@ Erro_M_fBuscaProcAnterior:
 
 Sair_F0052:
         On Error Resume Next
+        If Not rs Is Nothing Then rs.Close()
         rs = Nothing
         Exit Function
 
@@ -539,6 +540,7 @@ Erro_F0052:
 
 Sair_F0101:
         On Error Resume Next
+        If Not rs Is Nothing Then rs.Close()
         rs = Nothing
         Exit Function
 
@@ -580,6 +582,7 @@ Erro_F0101:
 
 Sair_F0053:
         On Error Resume Next
+        If Not rs Is Nothing Then rs.Close()
         rs = Nothing
         Exit Function
 
