@@ -164,8 +164,8 @@ Partial Module M_PdrLib
         Else
             ' Example: closing day 16 with a pay period ending 31/03 gives an end of 16/03. The
             ' start is 17/02, found by going one month back and one day forward.
-            vDtOcrF = Format6(Format6(M_DiaFechaApurFaltas, "0#", 0, 0) & "/" & Format6(Month(CDate(FPG.DtFimVigOrig)), "0#", 0, 0) & "/" & Year(CDate(FPG.DtFimVigOrig)), Nothing, 0, 0)
-            vDtOcrI = DateAdd("d", 1, DateAdd("m", -1, vDtOcrF))
+            vDtOcrF = Format6(Format6(Math.Min(M_DiaFechaApurFaltas, DateTime.DaysInMonth(Year(CDate(FPG.DtFimVigOrig)), Month(CDate(FPG.DtFimVigOrig)))), "0#", 0, 0) & "/" & Format6(Month(CDate(FPG.DtFimVigOrig)), "0#", 0, 0) & "/" & Year(CDate(FPG.DtFimVigOrig)), Nothing, 0, 0)
+            vDtOcrI = DateAdd("d", 1 + M_DiaFechaApurFaltas - Day(vDtOcrF), DateAdd("m", -1, vDtOcrF))
         End If
 
         'desloca o periodo de apuracao para o mes anterior
@@ -300,6 +300,7 @@ Proc_Erro:
         If Not Rst.EOF AndAlso Not IsDBNull(Rst.Fields("Soma").Value) Then
             iRet = Rst.Fields("Soma").Value
         End If
+        Rst.Close()
 
         'Busca feriados de filial caso haja
         Sql.Clear()
@@ -314,6 +315,7 @@ Proc_Erro:
         If Not Rst.EOF AndAlso Not IsDBNull(Rst.Fields("Tot").Value) Then
             iRet += Rst.Fields("Tot").Value
         End If
+        Rst.Close()
 
         Return iRet
     End Function
@@ -448,8 +450,8 @@ Proc_Erro:
             vDtOcrI = FPG.DtIniVigOrig
             vDtOcrF = FPG.DtFimVigOrig
         Else
-            vDtOcrF = Format6(Format6(M_DiaFechaApurFaltas, "0#", 0, 0) & "/" & Format6(Month(CDate(FPG.DtFimVigOrig)), "0#", 0, 0) & "/" & Year(CDate(FPG.DtFimVigOrig)), Nothing, 0, 0)
-            vDtOcrI = DateAdd("d", 1, DateAdd("m", -1, vDtOcrF))
+            vDtOcrF = Format6(Format6(Math.Min(M_DiaFechaApurFaltas, DateTime.DaysInMonth(Year(CDate(FPG.DtFimVigOrig)), Month(CDate(FPG.DtFimVigOrig)))), "0#", 0, 0) & "/" & Format6(Month(CDate(FPG.DtFimVigOrig)), "0#", 0, 0) & "/" & Year(CDate(FPG.DtFimVigOrig)), Nothing, 0, 0)
+            vDtOcrI = DateAdd("d", 1 + M_DiaFechaApurFaltas - Day(vDtOcrF), DateAdd("m", -1, vDtOcrF))
         End If
 
         'desloca o periodo de apuracao para o mes anterior
@@ -555,6 +557,7 @@ Proc_Erro:
                 Rst.MoveNext()
             End While
         End If
+        Rst.Close()
 
         Return iRet
     End Function
