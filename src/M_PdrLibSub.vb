@@ -35,7 +35,7 @@ Partial Module M_PdrLib
         Dim dIndice As Double
 
 
-        Dim iFator As Short
+        Dim iFator As Double
 		Dim sData As String = ""
 		Dim sStr As String = ""
 
