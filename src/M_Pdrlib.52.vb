@@ -105,7 +105,7 @@ Partial Module M_PdrLib
         M_s76Push(1)
         dFaltas = BuscaAcm()
 
-        If M_iRubFaltas13 <> 0 Then
+        If M_iRubDedFaltas13 <> 0 Then
             'buscar total de ausencia acima de 15 dias
             M_SArg.Data = pDataCompetencia
             M_s76Push(0)
@@ -212,6 +212,7 @@ L1:
                 M_f77GetTipoSalESocial = ObsReg.Fields("cadTipoSalESocial").Value
             End If
         End If
+        ObsReg.Close()
         ObsReg = Nothing
     End Function
     ''' <summary>
@@ -263,6 +264,8 @@ L1:
                 Sql.Append(" AND prfNroPeriodoGozo=" & 1)
                 Sql.Append(" ORDER BY prfInicPerAquisitivo DESC, prfInicUsoFruicao DESC")
 
+                ObsReg.Close()
+                ObsReg = Nothing
                 ObsReg = goCnxA.Execute(Sql.ToString())
                 If Not ObsReg.EOF Then
                     HPF.DGozo += oDll.CR_fFormataValor(ObsReg.Fields("prfDiasGozados").Value)
@@ -274,6 +277,8 @@ L1:
                     Sql.Append(" WHERE hfgCodPessoa=" & PES.lCodPess)
                     Sql.Append(" AND hfgNroPeriodoGozo = " & 1)
                     Sql.Append(" ORDER BY hfgInicPerAquisitivo DESC, hfgInicUsofruicao DESC")
+                    ObsReg.Close()
+                    ObsReg = Nothing
                     ObsReg = goCnxA.Execute(Sql.ToString())
                     If Not ObsReg.EOF Then
                         HPF.DGozo += oDll.CR_fFormataValor(ObsReg.Fields("hfgDiasGozados").Value)
