@@ -7,6 +7,8 @@ Imports VBLibrary.VB6Methods
 Friend Class fMonitor
     Inherits VBLibrary.VB6Form
 
+    Private m_nListaGen As Integer
+
     <System.Diagnostics.DebuggerNonUserCode()> _
     Public Sub New()
         InitializeComponents()
@@ -58,6 +60,7 @@ Friend Class fMonitor
         List2.Visible = False
         List1.Visible = True
         List1.Clear()
+        m_nListaGen = m_nListaGen + 1
         List1.AddItem("*** Regras ***", -1)
         For nIndex = 1 To UBound(vMExecHdr)
             texto = vMExecHdr(nIndex).CodRegra & " - " & vMExecHdr(nIndex).EndMem
@@ -72,6 +75,7 @@ erro:
         List2.Visible = False
         List1.Visible = True
         List1.Clear()
+        m_nListaGen = m_nListaGen + 1
         List1.AddItem("*** Registradores Globais ***", -1)
         For nIndex = 1 To UBound(BRG)
             List1.AddItem("RG" & Format6(nIndex, "0#", 0, 0) & ".Num = " & BRG(nIndex).Num, -1)
@@ -90,6 +94,7 @@ erro:
 10040:  List2.Visible = False
         List1.Visible = True
         List1.Clear()
+        m_nListaGen = m_nListaGen + 1
         List1.AddItem("*** Registradores Internos ***", -1)
 10070:  For nIndex = 1 To UBound(BRD)
             ' Names get at most half the list width less ten "M" widths, so the value column stays
@@ -133,6 +138,8 @@ erro:
         List2.Visible = False
         List1.Visible = True
         List1.Clear()
+        m_nListaGen = m_nListaGen + 1
+        Dim nGen As Integer = m_nListaGen
         List1.AddItem("*** Rubricas ***", -1)
         ' Scans fixed slots 0 to 5000 and lists only items with Proc > 0. DoEvents lets other
         ' handlers run mid-scan, so another list button can clear List1 meanwhile.
@@ -142,6 +149,7 @@ erro:
                 List1.AddItem(Format6(nIndex, "00#", 0, 0) & "V = " & BRB(nIndex).Campo(1), -1)
             End If
             System.Windows.Forms.Application.DoEvents()
+            If nGen <> m_nListaGen Then Exit For
         Next
 erro:
     End Sub
@@ -159,6 +167,7 @@ erro:
         List2.Visible = False
         List1.Visible = True
         List1.Clear()
+        m_nListaGen = m_nListaGen + 1
         List1.AddItem("*** Variáveis ***", -1)
         For nIndex = 0 To 31
             If BVR(nIndex).EmUso Then
@@ -224,7 +233,7 @@ erro:
 
     Private Sub txRubBrk_Change() Handles txRubBrk.Change
         ' Empty or non-numeric text beeps and sets the item breakpoint to 0.
-        If Not IsNumeric(txRubBrk.Text) Then
+        If Not IsNumeric(txRubBrk.Text) OrElse CDbl(txRubBrk.Text) >= 32767.5 OrElse CDbl(txRubBrk.Text) < -32768.5 Then
             Beep()
             M_iRubBrk = 0
         Else
