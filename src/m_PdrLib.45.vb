@@ -160,11 +160,11 @@ Partial Module M_PdrLib
             dTmp20 = dtBase
             nCentena = 0
             ' dTmp1 is the latest date on or before the base date whose day matches the start day
-            ' of the acquisition period.
+            ' of the acquisition period, or the last day of a month too short to have that day.
             If Day(PES.dtIniAqs) <= Day(dtBase) Then
                 dTmp1 = CDate(Day(PES.dtIniAqs) & "/" & Format6(Month(dtBase), "0#") & "/" & Year(dtBase)).ToString("dd/MM/yyyy")
             Else
-                dTmp1 = CDate(Day(PES.dtIniAqs) & "/" & Format6(Month(DateAdd("m", -1, dtBase)), "0#") & "/" & Year(DateAdd("m", -1, dtBase))).ToString("dd/MM/yyyy")
+                dTmp1 = CDate(Math.Min(Day(PES.dtIniAqs), CInt(oDll.CR_fUltimoDiaMes(Month(DateAdd("m", -1, dtBase)), Year(DateAdd("m", -1, dtBase))))) & "/" & Format6(Month(DateAdd("m", -1, dtBase)), "0#") & "/" & Year(DateAdd("m", -1, dtBase))).ToString("dd/MM/yyyy")
             End If
             dTmp2 = 0
 
@@ -193,7 +193,8 @@ Partial Module M_PdrLib
                     End If
                 End If
                 dTmp1 = DateAdd("m", 1, dTmp1)
-                dTmp20 = CDate(Day(PES.dtIniAqs) & "/" & Format6(Month(dTmp1), "0#") & "/" & Year(dTmp1)).ToString("dd/MM/yyyy")
+                dTmp20 = CDate(Math.Min(Day(PES.dtIniAqs), CInt(oDll.CR_fUltimoDiaMes(Month(dTmp1), Year(dTmp1)))) & "/" & Format6(Month(dTmp1), "0#") & "/" & Year(dTmp1)).ToString("dd/MM/yyyy")
+                dTmp1 = dTmp20
 
             Loop
 
@@ -309,13 +310,13 @@ ErroTrap:
             GoTo ErroDt
         End If
 
-        ' The window ends on the last day of the month. Only the month is compared when picking
-        ' the period end or the payment date, not the year.
+        ' The window ends on the last day of the month. Both month and year are compared when
+        ' picking the period end or the payment date.
         cCalcFim = CStr(oDll.CR_fUltimoDiaMes(Month(cDtTmp), Year(cDtTmp))) & "/" & Format6(Month(cDtTmp), "0#") & "/" & Year(cDtTmp)
         If Val(iType) = 0 Then
-            If Month(cDtTmp) = Month(FPG.DtFimVigOrig) Then cCalcFim = CStr(FPG.DtFimVigOrig)
+            If Month(cDtTmp) = Month(FPG.DtFimVigOrig) And Year(cDtTmp) = Year(FPG.DtFimVigOrig) Then cCalcFim = CStr(FPG.DtFimVigOrig)
         Else
-            If Month(cDtTmp) = Month(M_dDtPagto) Then cCalcFim = M_dDtPagto
+            If Month(cDtTmp) = Month(M_dDtPagto) And Year(cDtTmp) = Year(M_dDtPagto) Then cCalcFim = M_dDtPagto
         End If
 
         ' Windows outside the cached totals range, the first cached month for payment-date totals,
