@@ -336,6 +336,9 @@ Class o77PontoMovel
     End If
         ' Replaces the previous set, so a LeProximo loop over an older result cannot continue
         ' after this.
+        If Not mDset Is Nothing Then
+            If mDset.State = ADODB.ObjectStateEnum.adStateOpen Then mDset.Close()
+        End If
         mDset = Nothing
         mDset = New ADODB.Recordset
     ' The prefixes match the masks noted beside the fields: % for numbers, @ for DataProc and
@@ -426,6 +429,9 @@ Method_Error:
 ' Every path past the two precondition checks ends here, so the lookup recordset is released
 ' whether the lookup matched, found nothing or failed.
 Method_Error_Resume:
+    If Not oRs Is Nothing Then
+        If oRs.State = ADODB.ObjectStateEnum.adStateOpen Then oRs.Close()
+    End If
     oRs = Nothing
     Exit Function
 
@@ -566,6 +572,7 @@ Method_Retry:
             mCnx.Execute(sSql)
             Else
                 MsgBox(.CR_SQLGerado, vbInformation, "Método: Salva")
+                mRetorno = 2
                 Exit Sub
             End If
    End With
