@@ -92,9 +92,7 @@ Partial Module M_PdrLib
                 ' Zero becomes 1, meaning the whole.
                 wPercentual = 1 / 2
             Else
-                ' Valor goes through Short first, so only whole numbers survive before the
-                ' percentage test.
-                wPercentual = CType(oParamFerias.Valor, Short)
+                wPercentual = CDbl(oParamFerias.Valor)
                 If wPercentual > 1 Then
                     wPercentual = wPercentual / 100
                 End If
