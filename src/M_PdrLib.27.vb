@@ -585,7 +585,7 @@ Select_pct_e0041:
         ' When the payroll's company has no rows, the lookup falls back to the shared table under
         ' company 000.
         If rdRsDivSalarial.EOF Then
-            If sCodEmpr <> FPG.CodEmpresa Then GoTo Erro_0041_Tabela
+            If sCodEmpr <> FPG.CodEmpresa Or sCodEmpr = "000" Then GoTo Erro_0041_Tabela
             sCodEmpr = "000"
             GoTo Select_pct_e0041
         End If
@@ -798,7 +798,7 @@ Verifica_Salario_200:
 
                 GoTo Retorno_e0041
             Else
-                If sCodEmpr = FPG.CodEmpresa Then
+                If sCodEmpr = FPG.CodEmpresa And sCodEmpr <> "000" Then
                     sCodEmpr = "000"
                 Else
                     GoTo Erro_0041_Tabela
@@ -844,7 +844,7 @@ EntrouDivSalarial:
 
                 Exit Do
             Else
-                If sCodEmpr = FPG.CodEmpresa Then
+                If sCodEmpr = FPG.CodEmpresa And sCodEmpr <> "000" Then
                     sCodEmpr = "000"
                 Else
                     GoTo Erro_0041_Tabela

@@ -577,7 +577,7 @@ L_0079_Ret8:
 		GoTo L_0079_Retorno
 
 L_0079_TabSalarioGeral:
-		If CodEmpresaFxEtaria <> FPG.CodEmpresa Then
+		If CodEmpresaFxEtaria <> FPG.CodEmpresa Or CodEmpresaFxEtaria = "000" Then
 			GoTo L_0079_Erro20
 		End If
 		CodEmpresaFxEtaria = "000"
@@ -710,7 +710,7 @@ L_0079_TabFator:
 		End If
 
 		' Same single fallback to company "000" as the salary table.
-		If CodEmpresaFxEtaria <> FPG.CodEmpresa Then
+		If CodEmpresaFxEtaria <> FPG.CodEmpresa Or CodEmpresaFxEtaria = "000" Then
 			GoTo L_0079_Erro20
 		End If
 		CodEmpresaFxEtaria = "000"
