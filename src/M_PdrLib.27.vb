@@ -436,6 +436,9 @@ Tab_NextFaixa:
         Select Case BFX_E(iInd).IdAnoMes
             Case 1
                 iQtdMesesBen = DateDiff("m", sDtNascBenef, FPG.DtFimVig)
+                If DateAdd("m", iQtdMesesBen, sDtNascBenef).ToString("yyyy/MM/dd") > Format6(FPG.DtFimVig, "yyyy/mm/dd", 0, 0) Then
+                    iQtdMesesBen = iQtdMesesBen - 1
+                End If
             Case Else
                 iQtdMesesBen = DateDiff("yyyy", sDtNascBenef, FPG.DtFimVig)
                 If DateAdd("yyyy", iQtdMesesBen, sDtNascBenef).ToString("yyyy/MM/dd") > Format6(FPG.DtFimVig, "yyyy/mm/dd", 0, 0) Then

@@ -392,6 +392,9 @@ L_0079_Idade:
 			End If
 		Else
 			nIdade = DateDiff("m", DtNasc_Dep, FPG.DtFimVig)
+			If DateAdd("m", nIdade, DtNasc_Dep).ToString("yyyy/MM/dd") > Format6(FPG.DtFimVig, "yyyy/mm/dd", 0, 0) Then
+				nIdade = nIdade - 1
+			End If
 		End If
 		' IdLimite 0 means no upper age limit, and only IdInicio applies.
 		If BFX_E(nEnder).IdLimite = 0 Then
