@@ -681,9 +681,9 @@ L_0079_Grava:
 L_0079_Fator:
 		CodEmpresaFxEtaria = FPG.CodEmpresa
 L_0079_TabFator:
-		' Cleared so factors from an earlier record are not reused.
+		' Cleared so factors from an earlier record are not reused; with no bracket the share is 0.
 		dFatorMult = 0
-		dFatorDiv = 0
+		dFatorDiv = 1
 
 		sCmd.Clear()
 		sCmd.Append("SELECT * FROM TABELA_FAIXA WHERE tbfCodEmpresa='" & Replace(CodEmpresaFxEtaria, "'", "''") & "' ")
