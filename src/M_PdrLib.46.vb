@@ -25,14 +25,14 @@ Partial Module M_PdrLib
 
         'Aqui determinara o ultimo dia do mes
         dDataFim = oDll.CR_fUltimoDiaMes(Month((sDataRef)), Year((sDataRef))) & "/" & Month((sDataRef)) & "/" & Year((sDataRef))
-        ' When the month matches, the end is cut to the original end of validity (type 0) or to
+        ' When the month and year match, the end is cut to the original end of validity (type 0) or to
         ' the payment date.
         If Val(iTpRefTotaliz) = 0 Then
-            If Month((sDataRef)) = Month((FPG.DtFimVigOrig)) Then
+            If Month((sDataRef)) = Month((FPG.DtFimVigOrig)) And Year((sDataRef)) = Year((FPG.DtFimVigOrig)) Then
                 dDataFim = FPG.DtFimVigOrig
             End If
         Else
-            If Month((sDataRef)) = Month((M_dDtPagto)) Then
+            If Month((sDataRef)) = Month((M_dDtPagto)) And Year((sDataRef)) = Year((M_dDtPagto)) Then
                 dDataFim = M_dDtPagto
             End If
         End If
