@@ -173,12 +173,12 @@ Partial Module M_PdrLib
         Else
             ' Builds the period end as day/month/year text on the closing day, in the month and
             ' year of the payroll period end. A closing day that month lacks, such as 31 in April,
-            ' fails to convert and goes to the error handler.
-            dtDataFim = VB6Methods.Format6(VB6Methods.Format6(M_DiaFechaApurFaltas, "0#", 0, 0) & "/" & VB6Methods.Format6(Month(FPG.DtFimVigOrig), "0#", 0, 0) & "/" & Year(FPG.DtFimVigOrig), Nothing, 0, 0)
+            ' falls on that month's last day.
+            dtDataFim = VB6Methods.Format6(VB6Methods.Format6(Math.Min(M_DiaFechaApurFaltas, DateTime.DaysInMonth(Year(FPG.DtFimVigOrig), Month(FPG.DtFimVigOrig))), "0#", 0, 0) & "/" & VB6Methods.Format6(Month(FPG.DtFimVigOrig), "0#", 0, 0) & "/" & Year(FPG.DtFimVigOrig), Nothing, 0, 0)
             ' The period starts the day after the same closing day one month earlier. Example:
             ' closing day 20 gives day 21 of the previous month through day 20 of the period's
             ' month.
-            dtDataIni = DateAdd("d", 1, DateAdd("m", -1, dtDataFim))
+            dtDataIni = DateAdd("d", 1 + M_DiaFechaApurFaltas - Day(dtDataFim), DateAdd("m", -1, dtDataFim))
         End If
 
         If M_PeriodoPonto <> 0 Then
@@ -305,8 +305,8 @@ L1:
             dtDataIni = FPG.DtIniVigOrig
             dtDataFim = FPG.DtFimVigOrig
         Else
-            dtDataFim = Format(Format(M_DiaFechaApurFaltas, "0#") & "/" & Format(Month(FPG.DtFimVigOrig), "0#") & "/" & Year(FPG.DtFimVigOrig))
-            dtDataIni = DateAdd("d", 1, DateAdd("m", -1, dtDataFim))
+            dtDataFim = Format(Format(Math.Min(M_DiaFechaApurFaltas, DateTime.DaysInMonth(Year(FPG.DtFimVigOrig), Month(FPG.DtFimVigOrig))), "0#") & "/" & Format(Month(FPG.DtFimVigOrig), "0#") & "/" & Year(FPG.DtFimVigOrig))
+            dtDataIni = DateAdd("d", 1 + M_DiaFechaApurFaltas - Day(dtDataFim), DateAdd("m", -1, dtDataFim))
         End If
 
         If M_PeriodoPonto <> 0 Then

@@ -86,8 +86,8 @@ Partial Module M_PdrLib
                 ' With a closing day set, the period runs from the day after the closing day of
                 ' the previous month up to the closing day in the month of FPG.DtFimVigOrig. For
                 ' example, closing day 20 gives the 21st of the previous month through the 20th.
-                vDataAte = CDate(VB6Methods.Format6(VB6Methods.Format6(M_DiaFechaApurFaltas, "0#", 0, 0) + "/" & VB6Methods.Format6(Month(FPG.DtFimVigOrig), "0#", 0, 0) & "/" & Year(FPG.DtFimVigOrig), Nothing, 0, 0))
-                vDataDe = DateAdd("d", 1, DateAdd("m", -1, vDataAte))
+                vDataAte = CDate(VB6Methods.Format6(VB6Methods.Format6(Math.Min(M_DiaFechaApurFaltas, DateTime.DaysInMonth(Year(FPG.DtFimVigOrig), Month(FPG.DtFimVigOrig))), "0#", 0, 0) + "/" & VB6Methods.Format6(Month(FPG.DtFimVigOrig), "0#", 0, 0) & "/" & Year(FPG.DtFimVigOrig), Nothing, 0, 0))
+                vDataDe = DateAdd("d", 1 + M_DiaFechaApurFaltas - Day(vDataAte), DateAdd("m", -1, vDataAte))
             End If
 
         End If
