@@ -131,6 +131,8 @@ Partial Module M_PdrLib
 
         End If
 
+        If rs IsNot Nothing Then rs.Close() : rs = Nothing
+        goCnxA.BeginTrans()
         bTrans1 = True
 
         If pTpFolha = TPFLH_FER Then
@@ -296,6 +298,7 @@ Partial Module M_PdrLib
 
         End If
 
+        goCnxA.CommitTrans()
         bTrans1 = False
         Dim iVagaQuadro As Integer
         ' The vacancy is freed only for terminations, and only when M_MovPessVincQdrVagas is 1.
@@ -416,6 +419,7 @@ Erro_Renamed:
         Call M_fMsgErro(Err.Number, Err.Description, 0, sMsg)
 
         If bTrans1 Then
+            goCnxA.RollbackTrans()
             bTrans1 = False
         End If
 
