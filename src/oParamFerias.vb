@@ -43,6 +43,7 @@ Class oParamFerias
             sSql = sSql & " AND pfeNroOcorrencia=" & NroOcorPar
         End If
         sSql = sSql & " ORDER BY pfeNroOcorrencia"
+        If Not mDset Is Nothing AndAlso mDset.State = ADODB.ObjectStateEnum.adStateOpen Then mDset.Close()
         mDset = Cnx.Execute(sSql, , 0)
         sMoveDados()
         Exit Sub
