@@ -14,7 +14,7 @@ Partial Module M_PdrLib
     ''' </summary>
     Public Function M_fLimpaDados(ByVal pTpFolha As Short) As Boolean
 
-        On Error GoTo Erro_Renamed
+        On Error GoTo TrataErro
 
         Dim sMsg As String
         Dim rs As ADODB.Recordset
@@ -415,7 +415,7 @@ saida:
         Exit Function
 
 
-Erro_Renamed:
+TrataErro:
         Call M_fMsgErro(Err.Number, Err.Description, 0, sMsg)
 
         If bTrans1 Then
@@ -433,7 +433,7 @@ Erro_Renamed:
 
     'PARÂMETROS DE ENTRADA: código da regra.
     Public Function M_f76RegraIndependente(ByVal pCodRegra As String) As Boolean
-        On Error GoTo Erro_Renamed
+        On Error GoTo TrataErro
 
         Dim sSql As String
         Dim rs As ADODB.Recordset
@@ -459,7 +459,7 @@ Saida:
         rs = Nothing
         Exit Function
 
-Erro_Renamed:
+TrataErro:
         Call M_fMsgErro(Err.Number, Err.Description, 0, "Regra é Independente")
 
         Resume Saida

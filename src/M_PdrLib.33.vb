@@ -38,7 +38,7 @@ Partial Module M_PdrLib
 
 		'Indicação do tratamento de erros
 
-		On Error GoTo Err_Renamed
+		On Error GoTo TrataErro
 		Dim rs As ADODB.Recordset
 		Dim iQtdDiasAfast As Short
 		Dim tpAfast As String = ""
@@ -240,7 +240,7 @@ ERRO:
 		End If
 		rs = Nothing
 		Exit Sub
-Err_Renamed:
+TrataErro:
 		M_fMaqRTErro = True
 		M_fMsgErro(Err.Number, Err.Description, CRLib80.crEnumTipoErro.TE_Nenhum, "Comando: EstServMilitar " & tpAfast)
 		' Resumes at the cleanup so the recordset is still closed after an error.
