@@ -415,7 +415,7 @@ EscolheEmpr:
                     F_dFimPesq = tRS.Fields("rscDataRescisao").Value
                     FER.dtIniAqs = tRS.Fields("rscDtInicPerAquisitivo").Value
                     'Datas do Aviso prévio
-                    'OS:28432 - Considerar as datas da regra "Afastamento"
+                    'Considerar as datas da regra "Afastamento"
                     'para a aplicação da verba "Provisão de Rescisão Férias"
                     RSC.dtIniAvi = tRS.Fields("rscInicAvisoPrevio").Value
                     RSC.dtFimAvi = tRS.Fields("rscFimAvisoPrevio").Value

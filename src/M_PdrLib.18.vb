@@ -5,7 +5,6 @@ Imports ADODB
 
 Partial Module M_PdrLib
 
-    'INI 54642 - TP 43727 - Novos Ajustes IR - 2a Parte
     '----------------------------------------------------------------------
     ' Dependente falecido é deduzido na folha do ano?
     '----------------------------------------------------------------------
@@ -28,25 +27,21 @@ Partial Module M_PdrLib
         Dim i_TD_MeiaDeducao As Short
         Dim rdoTab As ADODB.Recordset
         Dim f_Aux As ADODB.Field
-        Dim f_Aux1 As ADODB.Field 'INI - 28053 - 31/10/2014 - Novos Ajustes 61
-        Dim f_Aux2 As ADODB.Field 'INI - 28053 - 31/10/2014 - Novos Ajustes 61
-        Dim f_Aux3 As ADODB.Field 'INI - 28053 - 31/10/2014 - Novos Ajustes 61
-        '>>-MED-1921_1912-01-03
+        Dim f_Aux1 As ADODB.Field
+        Dim f_Aux2 As ADODB.Field
+        Dim f_Aux3 As ADODB.Field
         Dim f_Aux4 As ADODB.Field
         Dim f_Aux5 As ADODB.Field
         Dim f_Aux6 As ADODB.Field
         Dim f_Aux7 As ADODB.Field
-        '<<-MED-1921_1912-01-03
 
         Dim i_TempQdeValIRSalFamilia As Short
         '--------------------------------------------
 
         M_f76GetNroDepTrib = False
 
-        'INI - 28053 - 31/10/2014 - Novos Ajustes 61 - Objetivo: Ajuste do Salário Família
         M_DP.NroIR = 0
         M_DP.NroSF = 0
-        'FIM - 28053 - 31/10/2014 - Novos Ajustes 61 - Objetivo: Ajuste do Salário Família
 
         If Not IsDate6(pData) Then
             M_fMsgErro(M_ARG_INV, vbNullString, TIPO_ERRO_ERR, "Carrega Dependentes IR/SF")
@@ -61,13 +56,11 @@ Partial Module M_PdrLib
         strSQL.Append(" WHERE D.depCodPessoa=%" & pCodPessoa)
         strSQL.Append(" AND (TD.tdpValidoIRRF=%1 OR TD.tdpValidoSF=%1)")
 
-        'IN 54642 - TP 43727 - Novos Ajustes IR - 2a Parte
         If M_IdFalecDependente Then
             ' With this flag set, dependants who died before the period start are dropped. Those
             ' who die on or after the start still count.
             strSQL.Append(" AND (D.depDtFalecimento is Null OR D.depDtFalecimento " & " >= @ " & FPG.DtIniVigOrig & ")")
         End If
-        'FIM 54642 - TP 43727 - Novos Ajustes IR - 2a Parte
 
         strSQL.Append(" ORDER BY D.depCodPessoa ASC, D.depNroDepend ASC")
 
@@ -85,7 +78,6 @@ Partial Module M_PdrLib
         f_Aux1 = rdoTab.Fields(1)
         f_Aux2 = rdoTab.Fields(2)
         f_Aux3 = rdoTab.Fields(3)
-        '>>-MED-1921_1912-01-03
         f_Aux4 = rdoTab.Fields(4)
         f_Aux5 = rdoTab.Fields(5)
         f_Aux6 = rdoTab.Fields(6)
@@ -117,7 +109,6 @@ Partial Module M_PdrLib
                 End If
             End If
 
-            'INI - 28053 - 31/10/2014 - Novos Ajustes 61 - Objetivo: Ajuste do Salário Família
             If f_Aux3.Value = 1 Then
                 'Só conta se for válido sal família
                 If IsDBNull(f_Aux4.Value) OrElse Format6(f_Aux4.Value, "yyyy/mm/dd") >= Format6(FPG.DtIniVigOrig, "yyyy/mm/dd") Then
@@ -142,7 +133,6 @@ Partial Module M_PdrLib
                         If Format6(sDepDtNasc, "yyyy/mm/dd") >= Format6(sDtDedu, "yyyy/mm/dd") Then
                             M_DP.NroSF = M_DP.NroSF + 1
                             M_DP.NroSF += i_TempQdeValIRSalFamilia
-                            'MED-1921_1912-02-08
                         ElseIf CInt(Year(sDtDedu) & Format6(Month(sDtDedu), "0#")) = CInt(Year(Format6(sDepDtNasc, "dd/mm/yyyy")) & Format6(Month(sDepDtNasc), "0#")) Then
                             M_DP.NroSF = M_DP.NroSF + 1
                             M_DP.NroSF += i_TempQdeValIRSalFamilia
@@ -155,7 +145,6 @@ Partial Module M_PdrLib
                 End If
             End If
 _proximo_dependente:
-            'FIM - 28053 - 31/10/2014 - Novos Ajustes 61 - Objetivo: Ajuste do Salário Família
 
             rdoTab.MoveNext()
 
@@ -197,7 +186,6 @@ Erro_Function:
         ' The result is 0 on an SQL error, on a runtime error, on no row, or on a null count, the
         ' same as a real zero.
         M_f77NroDepEstudantes = 0
-        '>>-MDC-64091-02-01
         strSQL.Append("SELECT Count(D.depCodPessoa) AS ND FROM (DEPENDENTE D")
         strSQL.Append("   LEFT JOIN DEPENDENTE_SAL_FAMILIA DSF")
         strSQL.Append("   ON (D.depCodPessoa=DSF.dsfCodPessoa NULL AND D.depNroDepend=DSF.dsfNroDepend NULL))")
@@ -211,7 +199,6 @@ Erro_Function:
         If M_IdFalecDependente Then
             strSQL.Append(" AND (D.depDtFalecimento is Null OR D.depDtFalecimento " & " >= @" & FPG.DtIniVigOrig & ")")
         End If
-        '<<-MDC-64091-02-01
 
         If Not oSql.CR_Traduz(strSQL.ToString) Then
             M_fMsgErro(M_APL_SQL, oSql.CR_MsgErro & vbNewLine & oSql.CR_SQLGerado, TIPO_ERRO_ERR, "Carrega Dependentes IR/SF")
@@ -247,9 +234,7 @@ Erro_Function:
 
     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
     '   Feriados Deduzidos de Férias Coletivas
-    '>>-MED-587-1911-01-1
     Public Function M_f77FeriadosDeduzidosFeriasColetivas(ByVal pTpBuscaFer As Short, ByRef pFerMes As Short, ByRef pFerMesSeg As Short, ByRef pFerCompet As Short) As Boolean
-        '<<-MED-587-1911-01-1
 
         On Error GoTo Erro_Function
 

@@ -352,7 +352,7 @@ RetFaixa:
         sCmd.Append(" AND tbfDtInicVigencia<=" & oDll.CR_FormatData(M_dDtFimVigOrig, M_iClasseBD))
         ' Rows come newest effective date first, then bands ascending, so the first band of the
         ' newest effective date whose upper limit is not below the salary wins.
-        sCmd.Append(" ORDER BY tbfDtInicVigencia DESC, tbfNroFaixa ASC") 'BPOG-22839
+        sCmd.Append(" ORDER BY tbfDtInicVigencia DESC, tbfNroFaixa ASC")
         If rsFaixa IsNot Nothing Then
             rsFaixa.Close()
             rsFaixa = Nothing
@@ -415,7 +415,6 @@ SemFaixa:
 CalcBenefEmpFunc:
         ' Only health-plan entries record a detail row.
         If BFX_E(iPosBcdVlr).AssistMedica = 1 Then
-            '***BPOG-24605***
             sCmd.Clear()
             sCmd.Append("SELECT * FROM FICHAFINANC_DETALHE_BENEF")
             sCmd.Append(" WHERE ")

@@ -65,7 +65,6 @@ Partial Module M_PdrLib
         BVR(iLS6).Num = 0
         BVR(iLE1).Num = 0
 
-        '### Tarefa 11385 - início
 
         'Opcao de calculo "S", que considera o termino do aviso previo (15 de proporcionalidade)
         '(RSC.AvInden = 1 e RSC.DiasAviso <> 0 => Aviso previo Indenizado e com dias
@@ -84,14 +83,13 @@ Partial Module M_PdrLib
             dtRes = RSC.dtResc
         End If
 
-        '### Tarefa 11385 - fim
 
         sSqlCmd.Append("SELECT hafTipoAfastamento, hafDataFimEstabil, hafDataParto FROM HIST_AFASTAMENTO")
         sSqlCmd.Append(" WHERE hafCodPessoa = " & PES.lCodPess)
         sSqlCmd.Append(" AND hafTipoAfastamento = '" & Replace(sTpFar, "'", "''") & "'")
-        sSqlCmd.Append(" AND hafDataInicioAfast < " & oDll.CR_FormatData(dtRes, M_iClasseBD)) 'Tarefa 12890
-        sSqlCmd.Append(" AND hafDataFimEstabil is not Null") 'Tarefa 12593
-        sSqlCmd.Append(" AND hafDataFimEstabil >" & oDll.CR_FormatData(dtRes, M_iClasseBD)) 'Tarefa 12890
+        sSqlCmd.Append(" AND hafDataInicioAfast < " & oDll.CR_FormatData(dtRes, M_iClasseBD))
+        sSqlCmd.Append(" AND hafDataFimEstabil is not Null")
+        sSqlCmd.Append(" AND hafDataFimEstabil >" & oDll.CR_FormatData(dtRes, M_iClasseBD))
         ' Newest first, so only the first row, the latest leave, is used.
         sSqlCmd.Append(" ORDER BY hafDataInicioAfast DESC")
 
@@ -99,9 +97,7 @@ Partial Module M_PdrLib
 
         ' 12/05/2003. Entrevista 59971
         If Not rs.EOF Then
-            'Tarefa 11385
             iDias = DateDiff("d", dtRes, rs.Fields.Item("hafDataFimEstabil").Value)
-            'Tarefa 12593
             If iDias < 0 Then iDias = 0
 
             dtD3 = rs.Fields.Item("hafDataFimEstabil").Value
@@ -131,20 +127,15 @@ Partial Module M_PdrLib
                     dtD2 = dtD3
                 End If
                 If iCont = 1 Then
-                    '###Tarefa 11385 - início
                     iDiasResc = DateDiff("d", dtD1, dtD4) + 1
-                    '###Tarefa 11385 - fim
                     If iDiasResc < 15 Then
-                        '###Tarefa 11385
                         iDiasResc = DateDiff("d", dtD4, dtD2)
                         If iDiasResc >= 15 Then
                             iNbMesAtu = iNbMesAtu + 1
                         End If
                     End If
                 Else
-                    '###Tarefa 11385 - início
                     iDiasResc = DateDiff("d", dtD4, dtD2) + 1
-                    '###Tarefa 11385 - fim
                     If iDiasResc >= 15 Then
                         iNbMesAtu = iNbMesAtu + 1
                     End If
@@ -167,18 +158,13 @@ Partial Module M_PdrLib
                 dtD2 = CDate(iDiasResc & "/" & Format6(Month(dtD4), "0#", 0, 0) & "/" & Year(dtD4)).ToString("dd/MM/yyyy")
                 If DateDiff("d", dtD2, dtD3) < 0 Then dtD2 = dtD3
                 If (iCont = 1) Then
-                    '###Tarefa 11385 - início
                     iDiasResc = DateDiff("d", dtD1, dtD4) + 1
-                    '###Tarefa 11385 - fim
                     If iDiasResc < 15 Then
-                        '###Tarefa 11385
                         iDiasResc = DateDiff("d", dtD4, dtD2)
                         If iDiasResc >= 15 Then iNbMesNv = iNbMesNv + 1
                     End If
                 Else
-                    '###Tarefa 11385 - início
                     iDiasResc = DateDiff("d", dtD4, dtD2) + 1
-                    '###Tarefa 11385 - fim
                     If iDiasResc >= 15 Then iNbMesNv = iNbMesNv + 1
                 End If
                 dtD1 = DateAdd("m", 1, dtD4)

@@ -62,7 +62,6 @@ Partial Module M_PdrLib
         SQL.Append(" WHERE CodRegra IN")
         SQL.Append(" (SELECT rubCodigoRegra FROM RUBRICA,TIPOFOLHA_RUBRICA")
         SQL.Append(" WHERE rubCodigoRubrica=ttrCodigoRubrica")
-        '#195
         SQL.Append(" And ttrTipoFolha='" & Replace(FPG.CodFolha, "'", "''") & "')")
         ' The ordering is required: rule changes are detected by comparing each row's CodRegra
         ' with the previous rule, and NroLinha must arrive in ascending order within each rule.
@@ -102,7 +101,7 @@ Partial Module M_PdrLib
             GoTo Final
         End If
 
-        '#289 - Cria os arrays de memória de código executável
+        'Cria os arrays de memória de código executável
         ReDim vMemExec(0)
         ReDim vMemExecSec(0)
         ReDim vMemExecTer(0)
@@ -168,8 +167,8 @@ Partial Module M_PdrLib
                 vMemExec(iFator).Op1 = oOP1.Value
                 vMemExec(iFator).Op2 = oOp2.Value
 
-                '#130 - 1) Rubricas sem código definido
-                '#130 - Operações 31 - 36 - Envio do Código da Rubrica como parâmetro
+                'Rubricas sem código definido
+                'Operações 31 - 36 - Envio do Código da Rubrica como parâmetro
                 If vMemExec(iFator).CodOp = 5010 Then
                     ' Only operation 5010 with Op2 of 14, 15, 20 or 29 carries a calculation base
                     ' number in its constant. The constant is checked and recorded once the row's
@@ -179,7 +178,7 @@ Partial Module M_PdrLib
                     End If
                 End If
 
-                '##380 - add count na sáida para CHKDIGI1 - C/D 
+                'add count na sáida para CHKDIGI1 - C/D 
                 If vMemExec(iFator).CodOp = 4502 And vMemExec(iFator).Op1 = 1 Then
                     ' Operation 4502 with Op1 = 1 refers to a table. Its constant is recorded
                     ' through InsereTabela, which also receives the table counter nCountTab.
@@ -191,7 +190,7 @@ Partial Module M_PdrLib
                 vMemExec(iFator).Ax2 = oAux2.Value
 
                 If bBuscaDescr Then
-                    '#130 - 2) Rubricas sem código definido
+                    'Rubricas sem código definido
                     If Trim(vMemExec(iFator).Cst) = "" Then
                         M_f76CarregaExecutavel = False
                         Erro.Codigo = 1013
@@ -218,10 +217,9 @@ Partial Module M_PdrLib
                     End If
                     ' The flag is raised and consumed on the same row, so it never carries over to
                     ' the next row.
-                    bBuscaDescr = False  '#130
+                    bBuscaDescr = False
                 End If
 
-                '#206
                 If oDesviaPara.Value <> 0 Then
                     ' A non-zero jump target is relative to its rule, so it is shifted by
                     ' n16RotuloAtual to land in the combined code. For example, Desvio 3 with
@@ -255,7 +253,6 @@ Partial Module M_PdrLib
                 vMemExecSec(iFator).Op1 = oOP1.Value
                 vMemExecSec(iFator).Op2 = oOp2.Value
 
-                '#130 - 3)
                 If vMemExecSec(iFator).CodOp = 5010 Then
                     If vMemExecSec(iFator).Op2 = 14 Or _
                        vMemExecSec(iFator).Op2 = 15 Or _
@@ -265,7 +262,7 @@ Partial Module M_PdrLib
                     End If
                 End If
 
-                '##380 - add count na sáida para CHKDIGI1 - C/D 
+                'add count na sáida para CHKDIGI1 - C/D 
                 If vMemExecSec(iFator).CodOp = 4502 And vMemExecSec(iFator).Op1 = 1 Then
                     InsereTabela(c20LabelAtual, nCountTab)
                 End If
@@ -273,10 +270,8 @@ Partial Module M_PdrLib
                 vMemExecSec(iFator).Ax1 = oAux1.Value
                 vMemExecSec(iFator).Ax2 = oAux2.Value
 
-                '#130
                 If bBuscaDescr Then
 
-                    '#130
                     If Trim(vMemExecSec(iFator).Cst) = "" Then
                         M_f76CarregaExecutavel = False
                         Erro.Codigo = 1013
@@ -294,10 +289,9 @@ Partial Module M_PdrLib
                         BRB(Val(vMemExecSec(iFator).Cst)).FlagTot = True
                         iBRCorr += 1
                     End If
-                    bBuscaDescr = False  '#130
+                    bBuscaDescr = False
                 End If
 
-                '#206
                 If oDesviaPara.Value <> 0 Then
                     vMemExecSec(iFator).Desvio = oDesviaPara.Value + n16RotuloAtual
                 Else
@@ -317,14 +311,12 @@ Partial Module M_PdrLib
 
                 vMemExecSec(iFator).LinSrc = 0 & oLinSrc.Value
             ElseIf n16Bloco = 2 Then
-                '#168
                 Application.DoEvents()
                 ReDim Preserve vMemExecTer(iFator)
                 vMemExecTer(iFator).CodOp = oCodOp.Value
                 vMemExecTer(iFator).Op1 = oOP1.Value
                 vMemExecTer(iFator).Op2 = oOp2.Value
 
-                '#130
                 If vMemExecTer(iFator).CodOp = 5010 Then
                     If vMemExecTer(iFator).Op2 = 14 Or _
                        vMemExecTer(iFator).Op2 = 15 Or _
@@ -334,7 +326,7 @@ Partial Module M_PdrLib
                     End If
                 End If
 
-                '##380 - add count na sáida para CHKDIGI1 - C/D 
+                'add count na sáida para CHKDIGI1 - C/D 
                 If vMemExecTer(iFator).CodOp = 4502 And vMemExecTer(iFator).Op1 = 1 Then
                     InsereTabela(c20LabelAtual, nCountTab)
                 End If
@@ -343,10 +335,8 @@ Partial Module M_PdrLib
                 vMemExecTer(iFator).Ax1 = oAux1.Value
                 vMemExecTer(iFator).Ax2 = oAux2.Value
 
-                '#130
                 If bBuscaDescr Then
 
-                    '#130
                     If Trim(vMemExecTer(iFator).Cst) = "" Then
                         M_f76CarregaExecutavel = False
                         Erro.Codigo = 1013
@@ -363,10 +353,9 @@ Partial Module M_PdrLib
                         BRB(Val(vMemExecTer(iFator).Cst)).FlagTot = True
                         iBRCorr += 1
                     End If
-                    bBuscaDescr = False  '#130
+                    bBuscaDescr = False
                 End If
 
-                '#206
                 If oDesviaPara.Value <> 0 Then
                     vMemExecTer(iFator).Desvio = oDesviaPara.Value + n16RotuloAtual
                 Else
@@ -386,14 +375,12 @@ Partial Module M_PdrLib
 
                 vMemExecTer(iFator).LinSrc = 0 & oLinSrc.Value
             ElseIf n16Bloco = 3 Then
-                '#168
                 Application.DoEvents()
                 ReDim Preserve vMemExecQua(iFator)
                 vMemExecQua(iFator).CodOp = oCodOp.Value
                 vMemExecQua(iFator).Op1 = oOP1.Value
                 vMemExecQua(iFator).Op2 = oOp2.Value
 
-                '#130
                 If vMemExecQua(iFator).CodOp = 5010 Then
                     If vMemExecQua(iFator).Op2 = 14 Or _
                        vMemExecQua(iFator).Op2 = 15 Or _
@@ -403,7 +390,7 @@ Partial Module M_PdrLib
                     End If
                 End If
 
-                '##380 - add count na sáida para CHKDIGI1 - C/D 
+                'add count na sáida para CHKDIGI1 - C/D 
                 If vMemExecQua(iFator).CodOp = 4502 And vMemExecQua(iFator).Op1 = 1 Then
                     InsereTabela(c20LabelAtual, nCountTab)
                 End If
@@ -412,10 +399,8 @@ Partial Module M_PdrLib
                 vMemExecQua(iFator).Ax1 = oAux1.Value
                 vMemExecQua(iFator).Ax2 = oAux2.Value
 
-                '#130
                 If bBuscaDescr Then
 
-                    '#130
                     If Trim(vMemExecQua(iFator).Cst) = "" Then
                         M_f76CarregaExecutavel = False
                         Erro.Codigo = 1013
@@ -432,10 +417,9 @@ Partial Module M_PdrLib
                         BRB(Val(vMemExecQua(iFator).Cst)).FlagTot = True
                         iBRCorr += 1
                     End If
-                    bBuscaDescr = False  '#130
+                    bBuscaDescr = False
                 End If
 
-                '#206
                 If oDesviaPara.Value <> 0 Then
                     vMemExecQua(iFator).Desvio = oDesviaPara.Value + n16RotuloAtual
                 Else
@@ -455,14 +439,12 @@ Partial Module M_PdrLib
 
                 vMemExecQua(iFator).LinSrc = 0 & oLinSrc.Value
             ElseIf n16Bloco = 4 Then
-                '#168
                 Application.DoEvents()
                 ReDim Preserve vMemExecQui(iFator)
                 vMemExecQui(iFator).CodOp = oCodOp.Value
                 vMemExecQui(iFator).Op1 = oOP1.Value
                 vMemExecQui(iFator).Op2 = oOp2.Value
 
-                '#130
                 If vMemExecQui(iFator).CodOp = 5010 Then
                     If vMemExecQui(iFator).Op2 = 14 Or _
                        vMemExecQui(iFator).Op2 = 15 Or _
@@ -472,7 +454,7 @@ Partial Module M_PdrLib
                     End If
                 End If
 
-                '##380 - add count na sáida para CHKDIGI1 - C/D 
+                'add count na sáida para CHKDIGI1 - C/D 
                 If vMemExecQui(iFator).CodOp = 4502 And vMemExecQui(iFator).Op1 = 1 Then
                     InsereTabela(c20LabelAtual, nCountTab)
                 End If
@@ -481,10 +463,8 @@ Partial Module M_PdrLib
                 vMemExecQui(iFator).Ax1 = oAux1.Value
                 vMemExecQui(iFator).Ax2 = oAux2.Value
 
-                '#130
                 If bBuscaDescr Then
 
-                    '#130
                     If Trim(vMemExecQui(iFator).Cst) = "" Then
                         M_f76CarregaExecutavel = False
                         Erro.Codigo = 1013
@@ -501,10 +481,9 @@ Partial Module M_PdrLib
                         BRB(Val(vMemExecQui(iFator).Cst)).FlagTot = True
                         iBRCorr += 1
                     End If
-                    bBuscaDescr = False  '#130
+                    bBuscaDescr = False
                 End If
 
-                '#206
                 If oDesviaPara.Value <> 0 Then
                     vMemExecQui(iFator).Desvio = oDesviaPara.Value + n16RotuloAtual
                 Else
@@ -540,7 +519,6 @@ Partial Module M_PdrLib
         n16RotuloAtual += iLinha
 
         'Obtém o código executável para REMUNERAÇÕES
-        '#174
         rConn = New ADODB.Connection
         SetaConexaoPDR(rConn, M_iClasseBD, M_CnxString, True)
         rsCodigo.Close()
@@ -608,7 +586,6 @@ Partial Module M_PdrLib
                 vMemExec(iFator).Op1 = oOP1.Value
                 vMemExec(iFator).Op2 = oOp2.Value
 
-                '130
                 If vMemExec(iFator).CodOp = 5010 Then
                     If vMemExec(iFator).Op2 = 14 Or _
                        vMemExec(iFator).Op2 = 15 Or _
@@ -618,7 +595,7 @@ Partial Module M_PdrLib
                     End If
                 End If
 
-                '##380 - add count na sáida para CHKDIGI1 - C/D 
+                'add count na sáida para CHKDIGI1 - C/D 
                 If vMemExec(iFator).CodOp = 4502 And vMemExec(iFator).Op1 = 1 Then
                     InsereTabela(c20LabelAtual, nCountTab)
                 End If
@@ -626,10 +603,8 @@ Partial Module M_PdrLib
                 vMemExec(iFator).Ax1 = oAux1.Value
                 vMemExec(iFator).Ax2 = oAux2.Value
 
-                '130
                 If bBuscaDescr Then
 
-                    '130
                     If Trim(vMemExec(iFator).Cst) = "" Then
                         M_f76CarregaExecutavel = False
                         Erro.Codigo = 1013
@@ -646,12 +621,11 @@ Partial Module M_PdrLib
                         BRB(Val(vMemExec(iFator).Cst)).FlagTot = True
                         iBRCorr += 1
                     End If
-                    bBuscaDescr = False  '130
+                    bBuscaDescr = False
                 End If
                 'New 09/02/2007
                 'registros intermediarios com deslocamento de linhas....ajuste necessário
 
-                '#206
                 If oDesviaPara.Value <> 0 Then
                     vMemExec(iFator).Desvio = oDesviaPara.Value + n16RotuloAtual
                 Else
@@ -675,7 +649,6 @@ Partial Module M_PdrLib
                 vMemExecSec(iFator).Op1 = oOP1.Value
                 vMemExecSec(iFator).Op2 = oOp2.Value
 
-                '130
                 If vMemExecSec(iFator).CodOp = 5010 Then
                     If vMemExecSec(iFator).Op2 = 14 Or _
                        vMemExecSec(iFator).Op2 = 15 Or _
@@ -685,7 +658,7 @@ Partial Module M_PdrLib
                     End If
                 End If
 
-                '##380 - add count na sáida para CHKDIGI1 - C/D 
+                'add count na sáida para CHKDIGI1 - C/D 
                 If vMemExecSec(iFator).CodOp = 4502 And vMemExecSec(iFator).Op1 = 1 Then
                     InsereTabela(c20LabelAtual, nCountTab)
                 End If
@@ -693,10 +666,8 @@ Partial Module M_PdrLib
                 vMemExecSec(iFator).Ax1 = oAux1.Value
                 vMemExecSec(iFator).Ax2 = oAux2.Value
 
-                '130
                 If bBuscaDescr Then
 
-                    '130
                     If Trim(vMemExecSec(iFator).Cst) = "" Then
                         M_f76CarregaExecutavel = False
                         Erro.Codigo = 1013
@@ -713,12 +684,11 @@ Partial Module M_PdrLib
                         BRB(Val(vMemExecSec(iFator).Cst)).FlagTot = True
                         iBRCorr += 1
                     End If
-                    bBuscaDescr = False  '130
+                    bBuscaDescr = False
                 End If
                 'New 09/02/2007
                 'registros intermediarios com deslocamento de linhas....ajuste necessário
                 '
-                '#206
                 If oDesviaPara.Value <> 0 Then
                     vMemExecSec(iFator).Desvio = oDesviaPara.Value + n16RotuloAtual
                 Else
@@ -736,14 +706,12 @@ Partial Module M_PdrLib
                 End If
                 vMemExecSec(iFator).LinSrc = 0 & oLinSrc.Value
             ElseIf n16Bloco = 2 Then
-                '#168
                 Application.DoEvents()
                 ReDim Preserve vMemExecTer(iFator)
                 vMemExecTer(iFator).CodOp = oCodOp.Value
                 vMemExecTer(iFator).Op1 = oOP1.Value
                 vMemExecTer(iFator).Op2 = oOp2.Value
 
-                '130
                 If vMemExecTer(iFator).CodOp = 5010 Then
                     If vMemExecTer(iFator).Op2 = 14 Or _
                        vMemExecTer(iFator).Op2 = 15 Or _
@@ -753,7 +721,7 @@ Partial Module M_PdrLib
                     End If
                 End If
 
-                '##380 - add count na sáida para CHKDIGI1 - C/D 
+                'add count na sáida para CHKDIGI1 - C/D 
                 If vMemExecTer(iFator).CodOp = 4502 And vMemExecTer(iFator).Op1 = 1 Then
                     InsereTabela(c20LabelAtual, nCountTab)
                 End If
@@ -761,10 +729,8 @@ Partial Module M_PdrLib
                 vMemExecTer(iFator).Ax1 = oAux1.Value
                 vMemExecTer(iFator).Ax2 = oAux2.Value
 
-                '130
                 If bBuscaDescr Then
 
-                    '130
                     If Trim(vMemExecTer(iFator).Cst) = "" Then
                         M_f76CarregaExecutavel = False
                         Erro.Codigo = 1013
@@ -781,12 +747,11 @@ Partial Module M_PdrLib
                         BRB(Val(vMemExecTer(iFator).Cst)).FlagTot = True
                         iBRCorr += 1
                     End If
-                    bBuscaDescr = False  '130
+                    bBuscaDescr = False
                 End If
                 'New 09/02/2007
                 'registros intermediarios com deslocamento de linhas....ajuste necessário
                 '
-                '#206
                 If oDesviaPara.Value <> 0 Then
                     vMemExecTer(iFator).Desvio = oDesviaPara.Value + n16RotuloAtual
                 Else
@@ -805,14 +770,12 @@ Partial Module M_PdrLib
 
                 vMemExecTer(iFator).LinSrc = 0 & oLinSrc.Value
             ElseIf n16Bloco = 3 Then
-                '#168
                 Application.DoEvents()
                 ReDim Preserve vMemExecQua(iFator)
                 vMemExecQua(iFator).CodOp = oCodOp.Value
                 vMemExecQua(iFator).Op1 = oOP1.Value
                 vMemExecQua(iFator).Op2 = oOp2.Value
 
-                '130
                 If vMemExecQua(iFator).CodOp = 5010 Then
                     If vMemExecQua(iFator).Op2 = 14 Or _
                        vMemExecQua(iFator).Op2 = 15 Or _
@@ -822,7 +785,7 @@ Partial Module M_PdrLib
                     End If
                 End If
 
-                '##380 - add count na sáida para CHKDIGI1 - C/D 
+                'add count na sáida para CHKDIGI1 - C/D 
                 If vMemExecQua(iFator).CodOp = 4502 And vMemExecQua(iFator).Op1 = 1 Then
                     InsereTabela(c20LabelAtual, nCountTab)
                 End If
@@ -830,10 +793,8 @@ Partial Module M_PdrLib
                 vMemExecQua(iFator).Ax1 = oAux1.Value
                 vMemExecQua(iFator).Ax2 = oAux2.Value
 
-                '130
                 If bBuscaDescr Then
 
-                    '130
                     If Trim(vMemExecQua(iFator).Cst) = "" Then
                         M_f76CarregaExecutavel = False
                         Erro.Codigo = 1013
@@ -850,12 +811,11 @@ Partial Module M_PdrLib
                         BRB(Val(vMemExecQua(iFator).Cst)).FlagTot = True
                         iBRCorr += 1
                     End If
-                    bBuscaDescr = False  '130
+                    bBuscaDescr = False
                 End If
                 'New 09/02/2007
                 'registros intermediarios com deslocamento de linhas....ajuste necessário
                 '
-                '#206
                 If oDesviaPara.Value <> 0 Then
                     vMemExecQua(iFator).Desvio = oDesviaPara.Value + n16RotuloAtual
                 Else
@@ -874,14 +834,12 @@ Partial Module M_PdrLib
 
                 vMemExecQua(iFator).LinSrc = 0 & oLinSrc.Value
             ElseIf n16Bloco = 4 Then
-                '#168
                 Application.DoEvents()
                 ReDim Preserve vMemExecQui(iFator)
                 vMemExecQui(iFator).CodOp = oCodOp.Value
                 vMemExecQui(iFator).Op1 = oOP1.Value
                 vMemExecQui(iFator).Op2 = oOp2.Value
 
-                '130
                 If vMemExecQui(iFator).CodOp = 5010 Then
                     If vMemExecQui(iFator).Op2 = 14 Or _
                        vMemExecQui(iFator).Op2 = 15 Or _
@@ -891,7 +849,7 @@ Partial Module M_PdrLib
                     End If
                 End If
 
-                '##380 - add count na sáida para CHKDIGI1 - C/D 
+                'add count na sáida para CHKDIGI1 - C/D 
                 If vMemExecQui(iFator).CodOp = 4502 And vMemExecQui(iFator).Op1 = 1 Then
                     InsereTabela(c20LabelAtual, nCountTab)
                 End If
@@ -899,10 +857,8 @@ Partial Module M_PdrLib
                 vMemExecQui(iFator).Ax1 = oAux1.Value
                 vMemExecQui(iFator).Ax2 = oAux2.Value
 
-                '130
                 If bBuscaDescr Then
 
-                    '130
                     If Trim(vMemExecQui(iFator).Cst) = "" Then
                         M_f76CarregaExecutavel = False
                         Erro.Codigo = 1013
@@ -919,12 +875,11 @@ Partial Module M_PdrLib
                         BRB(Val(vMemExecQui(iFator).Cst)).FlagTot = True
                         iBRCorr += 1
                     End If
-                    bBuscaDescr = False  '130
+                    bBuscaDescr = False
                 End If
                 'New 09/02/2007
                 'registros intermediarios com deslocamento de linhas....ajuste necessário
                 '
-                '#206
                 If oDesviaPara.Value <> 0 Then
                     vMemExecQui(iFator).Desvio = oDesviaPara.Value + n16RotuloAtual
                 Else

@@ -184,7 +184,7 @@ Partial Module M_PdrLib
     Rst = Nothing
 
     'Exclusão de dias de férias coletivas
-    'OS 148444 Implementar a exclusão de feriados de período integral de férias
+    'Exclusão de feriados de período integral de férias
     If BRD(50).Num = 1 Or F_ExclFeriadosFerNormal = 1 And pTpFolha = 2 Then
       ' Databases without this table skip the holiday exclusion entirely.
       If M_f77ExisteColunaTabela("SINDICATO_DIAS_EXCL_FCOLET", "*") Then
@@ -263,7 +263,7 @@ Partial Module M_PdrLib
         msCmd = msCmd & FER.DPerdidos & ","
 
         'Alteração da origem da informação sobre situação de pessoa de HCM para a Situação de Pessoa de RHU
-        If BRD(50).Num = 1 Or F_ExclFeriadosFerNormal = 1 And pTpFolha = 2 Then 'OS 148444 Implementar a exclusão de feriados de período integral de férias
+        If BRD(50).Num = 1 Or F_ExclFeriadosFerNormal = 1 And pTpFolha = 2 Then 'Exclusão de feriados de período integral de férias
           msCmd = msCmd & oDll.CR_DesformatVlr(BRD(72).Num) & ","
           msCmd = msCmd & oDll.CR_DesformatVlr(BRD(73).Num) & ","
         Else
@@ -289,7 +289,7 @@ Partial Module M_PdrLib
           msCmd = msCmd & " hfaFimPerAquisitivo = " & oDll.CR_FormatDataEdit(vDtAjuste, M_iClasseBD, "") & ","
         End If
 
-        If BRD(50).Num = 1 Or F_ExclFeriadosFerNormal = 1 And pTpFolha = 2 Then 'OS 148444 Implementar a exclusão de feriados de período integral de férias
+        If BRD(50).Num = 1 Or F_ExclFeriadosFerNormal = 1 And pTpFolha = 2 Then 'Exclusão de feriados de período integral de férias
           msCmd = msCmd & " hfaDiasSaldo = " & oDll.CR_DesformatVlr(BRD(72).Num) & ","
           msCmd = msCmd & " hfaDiasAntecipacao = " & oDll.CR_DesformatVlr(BRD(73).Num)
         Else
@@ -464,7 +464,7 @@ Partial Module M_PdrLib
     End If
 
     If M_CSTGLB = "CST0139" Then
-      'OS57999 - Registros em LP_PENDENTES_RESCISAO
+      'Registros em LP_PENDENTES_RESCISAO
       If FPG.FolhaComplem = 0 Then
         ' Earlier LP history for the person is removed before the pending records are written.
         If ExisteHistRescLP(PES.lCodPess) Then
@@ -491,7 +491,7 @@ Partial Module M_PdrLib
 
       goCnxB.Execute(msCmd, , -1)
     Else
-      'OS 165562 - Não atualiza a última situação para folha complementar
+      'Não atualiza a última situação para folha complementar
       If FPG.FolhaComplem <> 1 And FPG.TpFolhaESocial <> 5 Or (FPG.FolhaComplem = 1 And F_AbrangFolhaComplem <> 2) Then
         msCmd = ""
         msCmd = "UPDATE MATRICULA_EXTERNA"
@@ -554,7 +554,7 @@ Partial Module M_PdrLib
         ' Stores the status held before this calculation, so it can be seen after the new status
         ' is written.
         msCmd = msCmd & " logSitAnterior =" & PES.iSituacao & ","
-        'Motivo DT Início do Per. Aquis. Anterior - #6122
+        'Motivo DT Início do Per. Aquis. Anterior
         If pTpFolha = 2 Then
           msCmd = msCmd & " logDtIniPerAqsAnt =" & oDll.CR_FormatDataEdit(PES.dtIniAqs, M_iClasseBD, "") & ","
         Else
@@ -585,7 +585,7 @@ Partial Module M_PdrLib
         msCmd = msCmd & oDll.CR_FormatDataEdit(SIT.dtIniSit, M_iClasseBD, "") & ","
         msCmd = msCmd & oDll.CR_FormatDataEdit(SIT.dtFimSit, M_iClasseBD, "") & ","
         msCmd = msCmd & PES.iSituacao & ","
-        'Motivo DT Início do Per. Aquis. Anterior - #6122 - Controle no Log
+        'Motivo DT Início do Per. Aquis. Anterior - Controle no Log
         If pTpFolha = 2 Then
           msCmd = msCmd & oDll.CR_FormatDataEdit(PES.dtIniAqs, M_iClasseBD, "") & ","
         Else
@@ -657,7 +657,6 @@ Partial Module M_PdrLib
 
           Rst = goCnxA.Execute(msCmd, , 0)
           If Not Rst.EOF Then
-            'OS 137952
             If CDbl(oDll.CR_fFormataValor(Rst("hfaDiasSaldo").Value)) = 0 Then
               vDtAjusteFimAqs = DateAdd("yyyy", 1, PES.dtIniAqs)
 

@@ -108,9 +108,8 @@ Partial Module M_PdrLib
 
     Public M_CargaCompleta As Boolean
 
-    'PE 14667
 
-    'Faltas no 13. salario     PE 17049
+    'Faltas no 13. salario
     Public M_bParamFaltas13 As Boolean
     Public M_bDedFaltas13 As Boolean
     Public M_iRubFaltas13 As Short
@@ -442,7 +441,7 @@ Erro_M_fBuscaProcAnterior:
 
     '--- Função Auxiliar: DataUltimoAfastamento
     '    Retorna a data de inicio do último afastamento
-    ' PE 22691 - Criar novo texto para apresentar na data de retorno de licença maternidade expirada (zoom em revisar)
+    ' Texto para apresentar na data de retorno de licença maternidade expirada (zoom em revisar)
     Public Function f0052() As String
         On Error GoTo Erro_F0052
 
@@ -503,7 +502,7 @@ Erro_F0052:
 
     End Function
 
-    'PE 22691 - Criar novo texto para apresentar na data de retorno de licença maternidade expirada (zoom em revisar)
+    'Texto para apresentar na data de retorno de licença maternidade expirada (zoom em revisar)
     Public Function f0101() As String
         On Error GoTo Erro_F0101
 
