@@ -478,7 +478,7 @@ NovaEmpresa:
 
     'seleciona pessoas a serem processadas
 
-    If iTrt = 2 And BRD(50).Num = 1 Then
+    If iTrt = TPFLH_FER And BRD(50).Num = 1 Then
       wTipoFolhaFer = 1
     Else
       wTipoFolhaFer = iTrt
@@ -592,7 +592,7 @@ NovaEmpresa:
       If .CR_Traduz(M_SqlG & SubSQL.ToString(), False) Then
         If Not RS Is Nothing AndAlso RS.State = ADODB.ObjectStateEnum.adStateOpen Then RS.Close()
 11710:
-        If iTrt = 2 And Not BRD(50).Num = 1 Then
+        If iTrt = TPFLH_FER And Not BRD(50).Num = 1 Then
 11715:
           RS = goCnxP.Execute(.CR_SQLGerado & M_SubSqlA & " ORDER BY MTE.mteNroMatrExterno ASC, PF.prfNroPeriodoGozo ASC", , 0)
 11720:
@@ -742,7 +742,7 @@ NovaEmpresa:
     CodPessClt = RS.Fields.Item(52)
     PesFisJuridica = RS.Fields.Item(53)
     CadNors = RS.Fields.Item(54)
-    If wTipoFolhaFer = 2 Then
+    If wTipoFolhaFer = TPFLH_FER Then
       DtIniUsu = RS.Fields.Item(55)
       DtFimUsu = RS.Fields.Item(56)
       DtPagFer = RS.Fields.Item(57)
@@ -760,7 +760,7 @@ NovaEmpresa:
       TratPAQ = RS.Fields.Item(69)
       CalcFixo = RS.Fields.Item(70)
       DirProg = RS.Fields.Item(71)
-    ElseIf wTipoFolhaFer = 3 Then
+    ElseIf wTipoFolhaFer = TPFLH_RES Then
       DtResPessCle = RS.Fields.Item(55)
       AvInden = RS.Fields.Item(56)
       DtPagRes = RS.Fields.Item(57)
@@ -876,11 +876,11 @@ NovaEmpresa:
       End If
 
       PES.DtRescColab = "" & DtRescisao.Value
-      If wTipoFolhaFer = 3 Then
+      If wTipoFolhaFer = TPFLH_RES Then
         PES.DtRescColab = "" & DtResPessCle.Value
       End If
       If M_CSTGLB = "CST0007" Then
-        If wTipoFolhaFer = 2 Then
+        If wTipoFolhaFer = TPFLH_FER Then
           sMesRef = M_dDtIniVig
           M_dDtIniVig = CDate(DtIniUsu.Value)
         End If
@@ -889,7 +889,7 @@ NovaEmpresa:
           M_sWriteStatus("** Colaborador já calculado anteriormente. Não recalculado!")
           M_sWriteStatus("** Matrícula: " & PES.lNroMatr & " (Filial: " & PES.iNroFilial & ")")
 
-          If wTipoFolhaFer = 2 Then
+          If wTipoFolhaFer = TPFLH_FER Then
             M_dDtIniVig = sMesRef
             GoTo ProxReg
           Else
@@ -897,7 +897,7 @@ NovaEmpresa:
           End If
         End If
 
-        If wTipoFolhaFer = 2 Then M_dDtIniVig = sMesRef
+        If wTipoFolhaFer = TPFLH_FER Then M_dDtIniVig = sMesRef
 
       End If
       M_sCdTabSal = "" & CodTabSal.Value
@@ -974,8 +974,8 @@ NovaEmpresa:
       End If
 
       'ajuste para o cálculo das férias por periodo de gozo não sobrepor a busca dos parametros do cálculo
-      If iTrt = 2 Or iTrt = 3 Then
-        If wTipoFolhaFer = 2 Then
+      If iTrt = TPFLH_FER Or iTrt = TPFLH_RES Then
+        If wTipoFolhaFer = TPFLH_FER Then
           sMesRef = M_dDtIniVig
           M_dDtIniVig = CDate(DtIniUsu.Value)
         End If
@@ -990,8 +990,8 @@ NovaEmpresa:
         GoTo Trata10120
       End If
 
-      If iTrt = 2 Or iTrt = 3 Then
-        If wTipoFolhaFer = 2 Then
+      If iTrt = TPFLH_FER Or iTrt = TPFLH_RES Then
+        If wTipoFolhaFer = TPFLH_FER Then
           M_dDtIniVig = sMesRef
         End If
       End If
@@ -1012,11 +1012,11 @@ NovaEmpresa:
       Dim sMesCalculoPeriodo As Boolean = False
 
       If M_CSTGLB = "CST0004" Then
-        If (wTipoFolhaFer = 1 And iTrt = 2 Or wTipoFolhaFer = 3 Or wTipoFolhaFer = 4) And PES.iCadNorRed = 1 Then
+        If (wTipoFolhaFer = 1 And iTrt = TPFLH_FER Or wTipoFolhaFer = TPFLH_RES Or wTipoFolhaFer = 4) And PES.iCadNorRed = 1 Then
           sMesCalculoPeriodo = True
         End If
       Else
-        If (wTipoFolhaFer = 1 Or wTipoFolhaFer = 3 Or wTipoFolhaFer = 4) And PES.iCadNorRed = 1 Then
+        If (wTipoFolhaFer = 1 Or wTipoFolhaFer = TPFLH_RES Or wTipoFolhaFer = 4) And PES.iCadNorRed = 1 Then
           sMesCalculoPeriodo = True
         End If
       End If
@@ -1024,7 +1024,7 @@ NovaEmpresa:
       If sMesCalculoPeriodo Then
         If M_CSTGLB = "CST0095" Or M_CSTGLB = "CST0218" Or M_CSTGLB = "CST0273" Then
 12810:
-          If wTipoFolhaFer = 3 Then
+          If wTipoFolhaFer = TPFLH_RES Then
             RSC.dtResc = DtResPessCle.Value
             RSC.AvInden = AvInden.Value 'avos adicional indenizado rescisão
           End If
@@ -1093,7 +1093,7 @@ NovaEmpresa:
       nAvPrv = 0
       iNroAvos = 0
 
-      If iTrt = 3 Then
+      If iTrt = TPFLH_RES Then
         RSC.AvInden = AvInden.Value
         iRet = M_fAvosAfastamento(PES.lCodPess, dRefer, DtResPessCle.Value, nTSrv, nAvPrv, iNroAvos)
       Else
@@ -1604,7 +1604,7 @@ NovaEmpresa:
           GoTo ProxReg
         End If
 
-      ElseIf PES.iSituacao = 2 And wTipoFolhaFer = 3 Then
+      ElseIf PES.iSituacao = 2 And wTipoFolhaFer = TPFLH_RES Then
         M_sWriteStatus("** Rescisão para Colaborador em férias - Matricula: " & PES.lNroMatr)
         If MsgBox("Rescisão para Colaborador em Férias! Continua?", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Cálculo") <> MsgBoxResult.Yes Then
           M_sWriteStatus("** Cancelada pelo usuário")
@@ -1652,7 +1652,7 @@ NovaEmpresa:
 calc12:
 
       'se a folha nao for de rescisão, verifica a situação do colaborador
-      If wTipoFolhaFer <> 3 Then
+      If wTipoFolhaFer <> TPFLH_RES Then
 14995:
         If Not FPG.FolhaComplem = 1 And Not FPG.TpFolhaESocial = 5 Or Not F_AbrangFolhaComplem = 2 Or
           F_AbrangFolhaComplem = 2 And Not FPG.FolhaComplem = 1 And Not FPG.TpFolhaESocial = 5 Then
@@ -2268,7 +2268,7 @@ Trata10215:
       BRD(129).Str = "" & ESCodCateg.Value
       BRD(20).Data = "" & DtRescisao.Value
 16930:
-      If iTrt = 2 Then
+      If iTrt = TPFLH_FER Then
         BRD(33).Num = FER.DirMax
         BRD(34).Num = FER.Abono
         BRD(35).Num = FER.DGozo
@@ -2283,7 +2283,7 @@ Trata10215:
         BRD(84).Data = CStr(FER.dtRet)
       End If
 16931:
-      If iTrt = 3 Then
+      If iTrt = TPFLH_RES Then
         BRD(20).Data = RSC.dtResc
 
         BRD(31).Num = RSC.AvFerProp
@@ -2375,20 +2375,20 @@ Trata10215:
 
       'FÉRIAS COLETIVAS OU INDENIZAÇÃO AGRUPADA
 17445:
-      If BRD(50).Num = 1 Or (F_ExclFeriadosFerNormal = 1 And FPG.TipoFolha = 2) Then
+      If BRD(50).Num = 1 Or (F_ExclFeriadosFerNormal = 1 And FPG.TipoFolha = TPFLH_FER) Then
 17450:
         iRet = M_f77FeriadosDeduzidosFeriasColetivas(1, nHrsFerColetAbonoPerdHex, nHrsFerColetNAbonoPerdHex, nHrsFerColetAntecipNaoRec)
         BRD(152).Num = nHrsFerColetAbonoPerdHex
         BRD(153).Num = nHrsFerColetNAbonoPerdHex
         BRD(154).Num = 0
-      ElseIf wTipoFolhaFer <> 2 Then
+      ElseIf wTipoFolhaFer <> TPFLH_FER Then
         iRet = M_f77FeriadosDeduzidosFeriasColetivas(2, nHrsFerColetAbonoPerdHex, nHrsFerColetNAbonoPerdHex, nHrsFerColetAntecipNaoRec)
         BRD(152).Num = 0
         BRD(153).Num = 0
         BRD(154).Num = nHrsFerColetAntecipNaoRec
       End If
 17451:
-      If iTrt = 2 And BRD(50).Num = 1 Then
+      If iTrt = TPFLH_FER And BRD(50).Num = 1 Then
         BRD(162).Num = FER.LRMes         'LRMes
         BRD(163).Num = FER.LRMesS        'LRMesS
         BRD(164).Num = FER.LRMesSS       'LRMesSS

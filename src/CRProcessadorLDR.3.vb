@@ -195,7 +195,7 @@ SelecaoPessoas:
         If M_iCancelado Then GoTo UsuarioCancelou
         RaiseEvent Progresso(sEmpTexto & "Inicialização", "Seleção das pessoas...", 67, iPontOk)
 
-        If iTipo = 2 And M_PdrLib.FPG.FolhaComplem = 4 Then
+        If iTipo = TPFLH_FER And M_PdrLib.FPG.FolhaComplem = 4 Then
             iTipoTemp = 1
         Else
             iTipoTemp = iTipo
@@ -277,7 +277,7 @@ SelecaoPessoas:
 
         Application.DoEvents()
 
-        If iTipo = 2 And M_PdrLib.FPG.FolhaComplem <> 4 Then
+        If iTipo = TPFLH_FER And M_PdrLib.FPG.FolhaComplem <> 4 Then
             M_SqlG = M_SqlG & sSel & " ORDER BY mteNroMatrExterno ASC, prfNroPeriodoGozo DESC"
         Else
             M_SqlG = M_SqlG & sSel & " ORDER BY mteNroMatrExterno"
@@ -361,13 +361,13 @@ SelecaoPessoas:
 
             M_PdrLib.PES.iCadNorRed = rs.Fields("tppPesFisCadastro").Value
 
-            If iTipo = 2 Or iTipo = 3 Then
-                If iTipoTemp = 2 Then
+            If iTipo = TPFLH_FER Or iTipo = TPFLH_RES Then
+                If iTipoTemp = TPFLH_FER Then
                     sDtIniVigAnt = M_PdrLib.M_dDtIniVig
                     M_PdrLib.M_dDtIniVig = rs.Fields("prfInicUsofruicao").Value
                 End If
                 iPosic = M_fBuscaLogCalculo(iTipo, mConexao)
-                If iTipoTemp = 2 Then M_PdrLib.M_dDtIniVig = sDtIniVigAnt
+                If iTipoTemp = TPFLH_FER Then M_PdrLib.M_dDtIniVig = sDtIniVigAnt
             End If
 
             M_PdrLib.F_dIniPesq = M_PdrLib.M_dDtIniVig

@@ -156,7 +156,7 @@ endErr:
         sSQL.Append(" AND logTpFolha='" & Replace(FPG.CodFolha, "'", "''") & "'")
         sSQL.Append(" AND logCompetencia=" & FPG.Competencia)
 
-        If pTpFolha = 2 Then
+        If pTpFolha = TPFLH_FER Then
             'FOLHA DE 13O. 
             sSQL.Append(" AND logDataInicio=" & oDll.CR_fFormatData(M_dDtIniVig, M_iClasseBD))
         End If
@@ -164,7 +164,7 @@ endErr:
         rs = goCnxA.Execute(sSQL.ToString, , 0)
         If rs.EOF = False Then
 
-            If pTpFolha = 2 Then
+            If pTpFolha = TPFLH_FER Then
                 PES.dtIniAqs = "" & rs.Fields("logDtIniPerAqsAnt").Value
                 SIT.DirMax = oDll.CR_fFormataValor(rs.Fields("logDirMaxFer").Value)
                 SIT.Saldo = oDll.CR_fFormataValor(rs.Fields("logSaldoFer").Value)
@@ -177,7 +177,7 @@ endErr:
 
             ' Sheet type 3 with FolhaComplem 1 always records situation 3, overriding the logged
             ' previous situation.
-            If (FPG.TipoFolha = 3 And (FPG.FolhaComplem = 1)) Then
+            If (FPG.TipoFolha = TPFLH_RES And (FPG.FolhaComplem = 1)) Then
                 SIT.iSituacao = 3
             End If
 

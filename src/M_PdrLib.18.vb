@@ -251,7 +251,7 @@ Erro_Function:
 
         ' Vacation-range counting applies when BRD(50).Num is 1, or when F_ExclFeriadosFerNormal
         ' is 1 on TipoFolha 2. Otherwise only pFerCompet is filled from the pay period.
-        If BRD(50).Num = 1 Or (F_ExclFeriadosFerNormal = 1 And FPG.TipoFolha = 2) Then
+        If BRD(50).Num = 1 Or (F_ExclFeriadosFerNormal = 1 And FPG.TipoFolha = TPFLH_FER) Then
 
             'Apenas uma competencia - SEM FÉRIAS ANTECIPADAS
             If Year(FER.dtIniUsu) = Year(FER.dtFimUsu) And Month(FER.dtIniUsu) = Month(FER.dtFimUsu) Then

@@ -137,7 +137,7 @@ TrataErro:
         sCampos.Append("tppTipoFisJur,tppPesFisCadastro")
 
         'SELECT
-        If pTpFolha = 2 Then
+        If pTpFolha = TPFLH_FER Then
             sSQLG.Append("SELECT " & sCampos.ToString & ", ")
             sSQLG.Append(" PF.prfInicUsofruicao, PF.prfFimUsofruicao, PF.prfDataPagamento, PF.prfInicPerAquisitivo, PF.prfFimPerAquisitivo, PF.prfDataFimEstabilidade, ")
             sSQLG.Append(" PF.prfDataRetorno, PF.prfDiasGozados, PF.prfDiasAbono, prfAbonoPecuniario, PF.prfAdto13Salario, PF.prfNroPeriodoGozo, PF.prfDiasSaldo, ")
@@ -148,7 +148,7 @@ TrataErro:
             sSQLG.Append(" FROM ((((((((((MATRICULA_EXTERNA MTE")
             sSQLG.Append(" INNER JOIN PROGRAMACAO_FERIAS PF  ON")
             sSQLG.Append("   MTE.mteCodPessoa=PF.prfCodPessoa)")
-        ElseIf pTpFolha = 3 Then
+        ElseIf pTpFolha = TPFLH_RES Then
             sSQLG.Append("SELECT " & sCampos.ToString & ", ")
             sSQLG.Append(" SR.rscDataRescisao, SR.rscAvisoIndenizado, SR.rscDataPagamento, SR.rscInicAvisoPrevio, SR.rscFimAvisoPrevio, SR.rscAvosFeriasProp, ")
             sSQLG.Append(" SR.rscAvos13Salario, SR.rscAvosFeriasVenc, SR.rscTempoServico, SR.rscCausaRescisao, SR.rscDiasAteFimContrato, SR.rscNroDiasAviso, ")
@@ -187,7 +187,7 @@ TrataErro:
         sSQLG.Append(" WHERE MTE.mteCodEmpresa=$[" & FPG.CodEmpresa & "] AND MTE.mteCandidato=%0 ")
 
         'Férias
-        If pTpFolha = 2 Then
+        If pTpFolha = TPFLH_FER Then
             sSQLG.Append(" AND MTE.mteUltSituacao<>$[3]")
             ' Schedules with no status are accepted along with status 1.
             sSQLG.Append(" AND (PF.prfStatus=%1 OR PF.prfStatus IS NULL)")
@@ -206,7 +206,7 @@ TrataErro:
             End If
 
             'Rescisão
-        ElseIf pTpFolha = 3 Then
+        ElseIf pTpFolha = TPFLH_RES Then
             ' Only a termination calculation uses the user's interval. Every other calculation
             ' uses the original validity dates.
             If SEL.TipoCalculo = crEnumTipoCalculo.cr2TipoRescisao Then
@@ -324,12 +324,12 @@ TrataErro:
         sCampos.Append(" Count(MTE.mteNroMatrExterno) As NRec ")
 
         'SELECT
-        If pTpFolha = 2 Then
+        If pTpFolha = TPFLH_FER Then
             sSQLG.Append("SELECT " & sCampos.ToString)
             sSQLG.Append(" FROM ((((((((((MATRICULA_EXTERNA MTE")
             sSQLG.Append(" INNER JOIN PROGRAMACAO_FERIAS PF  ON")
             sSQLG.Append("   MTE.mteCodPessoa=PF.prfCodPessoa)")
-        ElseIf pTpFolha = 3 Then
+        ElseIf pTpFolha = TPFLH_RES Then
             sSQLG.Append("SELECT " & sCampos.ToString)
             sSQLG.Append(" FROM ((((((((((MATRICULA_EXTERNA MTE")
             sSQLG.Append(" INNER JOIN SELECAO_RESCISAO SR ON")
@@ -362,7 +362,7 @@ TrataErro:
         sSQLG.Append(" WHERE MTE.mteCodEmpresa=$[" & FPG.CodEmpresa & "] AND MTE.mteCandidato=%0 ")
 
         'Férias
-        If pTpFolha = 2 Then
+        If pTpFolha = TPFLH_FER Then
             sSQLG.Append(" AND MTE.mteUltSituacao<>$[3]")
             sSQLG.Append(" AND (PF.prfStatus=%1 OR PF.prfStatus IS NULL)")
             sSQLG.Append(" AND PF.prfCompetFerias=%" & FPG.CompetOriginal)
@@ -376,7 +376,7 @@ TrataErro:
             End If
 
             'Rescisão
-        ElseIf pTpFolha = 3 Then
+        ElseIf pTpFolha = TPFLH_RES Then
             If SEL.TipoCalculo = crEnumTipoCalculo.cr2TipoRescisao Then
                 sSQLG.Append(" AND SR.rscDataRescisao BETWEEN @" & SEL.DtInicioIntervalo)
                 sSQLG.Append(" AND @" & SEL.DtFinalIntervalo)

@@ -247,7 +247,7 @@ Partial Module M_PdrLib
         lValP1 = PES.dtIniAqs
 
         'Data maxima para calculo da provisão de férias
-        If FPG.TipoFolha <> 3 Then
+        If FPG.TipoFolha <> TPFLH_RES Then
             'Caso não seja um cálculo de rescisão
             lDtMax = pDtFimFolha
         Else

@@ -389,7 +389,7 @@ Partial Module M_PdrLib
 				iCompIni = CInt(Year(CDate(sDataConcUP)) & Format6(Month(CDate(sDataConcUP)), "0#", 0, 0))
 
 				If BRD(31).Num <> 0 Then
-					If M_DeducPAFeriasPerdido And UBound(M_vtCompPAIni) > 0 And (FPG.TipoFolha = 3 Or FPG.TipoFolha = 4) Then
+					If M_DeducPAFeriasPerdido And UBound(M_vtCompPAIni) > 0 And (FPG.TipoFolha = TPFLH_RES Or FPG.TipoFolha = 4) Then
 						iAcM = 0
 						' Each period in M_vtCompPAIni, counted from index 1, adds 12 months.
 						For iTra1 = 1 To UBound(M_vtCompPAIni)
@@ -413,7 +413,7 @@ Partial Module M_PdrLib
 							iCompAte = CInt(Year(CDate(dDtAtu)) & Format6(Month(CDate(dDtAtu)), "0#", 0, 0))
 						End If
 					End If
-				ElseIf M_DeducPAFeriasPerdido And UBound(M_vtCompPAIni) > 0 And (FPG.TipoFolha = 3 Or FPG.TipoFolha = 4) Then
+				ElseIf M_DeducPAFeriasPerdido And UBound(M_vtCompPAIni) > 0 And (FPG.TipoFolha = TPFLH_RES Or FPG.TipoFolha = 4) Then
 					iAcM = 0
 					For iTra1 = 1 To UBound(M_vtCompPAIni)
 						iAcM = iAcM + 12

@@ -72,7 +72,7 @@ Partial Module M_PdrLib
 
     ' For termination the status starts and ends on the termination date, with zero balance and
     ' advance. Other payroll types only copy the current status.
-    If pTpFolha = 2 Then 'férias
+    If pTpFolha = TPFLH_FER Then 'férias
       SIT.lCodPess = PES.lCodPess
       SIT.dtIniSit = FER.dtIniUsu
       SIT.dtFimSit = FER.dtFimUsu
@@ -80,7 +80,7 @@ Partial Module M_PdrLib
       SIT.Antecip = HPA.Antecip
       SIT.DirMax = HPA.DirMax
       SIT.iSituacao = 2
-    ElseIf pTpFolha = 3 Then   'rescisao
+    ElseIf pTpFolha = TPFLH_RES Then   'rescisao
       SIT.lCodPess = PES.lCodPess
       SIT.dtIniSit = RSC.dtResc
       SIT.dtFimSit = RSC.dtResc
@@ -92,7 +92,7 @@ Partial Module M_PdrLib
     End If
 
     '---------------------------------------------------------------------
-    If pTpFolha = 2 Or pTpFolha = 3 Then
+    If pTpFolha = TPFLH_FER Or pTpFolha = TPFLH_RES Then
       'Verifica se situação já existe, e caso positivo guarda o código
       sFunc = "Dados: busca situação"
       ' The insert-versus-update choices below depend on these checks being made before any write.
@@ -123,7 +123,7 @@ Partial Module M_PdrLib
 
     ' Vacation logs are also keyed by start date, so one competence can hold several vacation
     ' logs. Other types keep one log per person, payroll and competence.
-    If pTpFolha = 2 Then msCmd = msCmd & " AND logDataInicio=" & oDll.CR_fFormatData(M_dDtIniVig, M_iClasseBD)
+    If pTpFolha = TPFLH_FER Then msCmd = msCmd & " AND logDataInicio=" & oDll.CR_fFormatData(M_dDtIniVig, M_iClasseBD)
 
     Rst = goCnxA.Execute(msCmd, , 0)
     If Rst.EOF Then
@@ -134,7 +134,7 @@ Partial Module M_PdrLib
     Rst.Close()
     Rst = Nothing
 
-    If pTpFolha = 2 Then 'férias
+    If pTpFolha = TPFLH_FER Then 'férias
       'Verifica se período aquisitivo já existe
       sFunc = "Dados: busca busca per. aqs."
       msCmd = ""
@@ -185,7 +185,7 @@ Partial Module M_PdrLib
 
     'Exclusão de dias de férias coletivas
     'Exclusão de feriados de período integral de férias
-    If BRD(50).Num = 1 Or F_ExclFeriadosFerNormal = 1 And pTpFolha = 2 Then
+    If BRD(50).Num = 1 Or F_ExclFeriadosFerNormal = 1 And pTpFolha = TPFLH_FER Then
       ' Databases without this table skip the holiday exclusion entirely.
       If M_f77ExisteColunaTabela("SINDICATO_DIAS_EXCL_FCOLET", "*") Then
         sFunc = "Dados: busca dias excluídos férias coletivas"
@@ -236,7 +236,7 @@ Partial Module M_PdrLib
     ' This flag only marks the writing stretch. The error handler just clears it.
     bCtrlTran = True
 
-    If pTpFolha = 2 Then
+    If pTpFolha = TPFLH_FER Then
       If Not bExistePerAquis Then
         sFunc = "Per.Aquis.(Inclusão)"
         msCmd = ""
@@ -263,7 +263,7 @@ Partial Module M_PdrLib
         msCmd = msCmd & FER.DPerdidos & ","
 
         'Alteração da origem da informação sobre situação de pessoa de HCM para a Situação de Pessoa de RHU
-        If BRD(50).Num = 1 Or F_ExclFeriadosFerNormal = 1 And pTpFolha = 2 Then 'Exclusão de feriados de período integral de férias
+        If BRD(50).Num = 1 Or F_ExclFeriadosFerNormal = 1 And pTpFolha = TPFLH_FER Then 'Exclusão de feriados de período integral de férias
           msCmd = msCmd & oDll.CR_DesformatVlr(BRD(72).Num) & ","
           msCmd = msCmd & oDll.CR_DesformatVlr(BRD(73).Num) & ","
         Else
@@ -289,7 +289,7 @@ Partial Module M_PdrLib
           msCmd = msCmd & " hfaFimPerAquisitivo = " & oDll.CR_FormatDataEdit(vDtAjuste, M_iClasseBD, "") & ","
         End If
 
-        If BRD(50).Num = 1 Or F_ExclFeriadosFerNormal = 1 And pTpFolha = 2 Then 'Exclusão de feriados de período integral de férias
+        If BRD(50).Num = 1 Or F_ExclFeriadosFerNormal = 1 And pTpFolha = TPFLH_FER Then 'Exclusão de feriados de período integral de férias
           msCmd = msCmd & " hfaDiasSaldo = " & oDll.CR_DesformatVlr(BRD(72).Num) & ","
           msCmd = msCmd & " hfaDiasAntecipacao = " & oDll.CR_DesformatVlr(BRD(73).Num)
         Else
@@ -439,7 +439,7 @@ Partial Module M_PdrLib
         goCnxB.Execute(msCmd, , -1)
       End If
       '
-    ElseIf pTpFolha = 3 Then
+    ElseIf pTpFolha = TPFLH_RES Then
       sFunc = "Rescisão: atualização do cadastro"
       msCmd = ""
       msCmd = "UPDATE PESSOA_FIS_FUNC"
@@ -545,7 +545,7 @@ Partial Module M_PdrLib
     End If
 
     'Caso necessário, inclui ou atualiza o log e a situação de pessoa
-    If pTpFolha = 2 Or pTpFolha = 3 Then
+    If pTpFolha = TPFLH_FER Or pTpFolha = TPFLH_RES Then
       If bExisteLogCalc Then
         sFunc = "Férias: atualização do Log"
         msCmd = ""
@@ -555,7 +555,7 @@ Partial Module M_PdrLib
         ' is written.
         msCmd = msCmd & " logSitAnterior =" & PES.iSituacao & ","
         'Motivo DT Início do Per. Aquis. Anterior
-        If pTpFolha = 2 Then
+        If pTpFolha = TPFLH_FER Then
           msCmd = msCmd & " logDtIniPerAqsAnt =" & oDll.CR_FormatDataEdit(PES.dtIniAqs, M_iClasseBD, "") & ","
         Else
           msCmd = msCmd & " logDtIniPerAqsAnt = Null,"
@@ -569,7 +569,7 @@ Partial Module M_PdrLib
         msCmd = msCmd & " AND logTpFolha=" & "'" & Replace(FPG.CodFolha, "'", "''") & "'"
         msCmd = msCmd & " AND logCompetencia=" & FPG.Competencia
 
-        If pTpFolha = 2 Then msCmd = msCmd & " AND logDataInicio=" & oDll.CR_fFormatData(SIT.dtIniSit, M_iClasseBD)
+        If pTpFolha = TPFLH_FER Then msCmd = msCmd & " AND logDataInicio=" & oDll.CR_fFormatData(SIT.dtIniSit, M_iClasseBD)
       Else
         sFunc = "Férias: inclusão do Log"
         msCmd = ""
@@ -586,7 +586,7 @@ Partial Module M_PdrLib
         msCmd = msCmd & oDll.CR_FormatDataEdit(SIT.dtFimSit, M_iClasseBD, "") & ","
         msCmd = msCmd & PES.iSituacao & ","
         'Motivo DT Início do Per. Aquis. Anterior - Controle no Log
-        If pTpFolha = 2 Then
+        If pTpFolha = TPFLH_FER Then
           msCmd = msCmd & oDll.CR_FormatDataEdit(PES.dtIniAqs, M_iClasseBD, "") & ","
         Else
           msCmd = msCmd & "NULL" & ","
@@ -720,7 +720,7 @@ Partial Module M_PdrLib
     End If
 
     ' On termination the staffing-plan position held by the person is marked vacant.
-    If M_MovPessVincQdrVagas = 1 And pTpFolha = 3 Then
+    If M_MovPessVincQdrVagas = 1 And pTpFolha = TPFLH_RES Then
       lCont = M_fVagaQuadroVagasBuscaVagaOcupante(FPG.CodEmpresa, PES.lCodPess)
       M_fVagaQuadroVagasMarcaDesocupada(FPG.CodEmpresa, lCont)
     End If
@@ -729,7 +729,7 @@ Partial Module M_PdrLib
     'Se o contrato do colaborador vencer, setar o valor do tipo de contrato dele
     'para ser a mesma lógica do cálculo
     If M_CodTipoContratoAnterior <> "" And M_CodTipoContratoNovo <> "" Then
-      If pTpFolha <> 3 Then
+      If pTpFolha <> TPFLH_RES Then
         ' The employee's type must appear inside the list of earlier types. When PES.TipoContrato
         ' is empty, InStr returns 1 and the test passes.
         If InStr(M_CodTipoContratoAnterior, PES.TipoContrato) <> 0 Then
@@ -771,7 +771,7 @@ fAtualizaDados_Erro:
     End If
 
     'Na rescisão, restaura a situação anterior da pessoa
-    If pTpFolha = 3 Then
+    If pTpFolha = TPFLH_RES Then
       PDRStack.Push(1)
       GoTo Tratamento_De_GoTo
     End If
