@@ -20,10 +20,10 @@ Public Class FolhasEspeciaisTests
         Banco.CarregaDados("ferias_rescisao.sql")
     End Sub
 
-    ''' <summary>Empties the tables ferias_rescisao.sql fills and sample.sql leaves, for the next tests.</summary>
+    ''' <summary>Empties the tables ferias_rescisao.sql and the tests fill and sample.sql leaves, for the next tests.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Banco.Executa("TRUNCATE PROGRAMACAO_FERIAS, SELECAO_RESCISAO, HIST_FERIAS_AQS, HIST_FERIAS_GOZO, SITUACAO_PESSOA," &
-                      " LOG_CALCULO, CST_PONTO_MOVEL, SAU_CIPA_MEMBRO, LOTACAO, PARAM_FERIAS")
+                      " LOG_CALCULO, CST_PONTO_MOVEL, SAU_CIPA_MEMBRO, LOTACAO, PARAM_FERIAS, HIST_AFASTAMENTO, HIST_LIC_PREMIO_GOZO")
     End Sub
 
     ''' <summary>A processor on folha pFolha of 03/2024 with the host's settings (and pAjuste's), initialised.</summary>
@@ -107,6 +107,13 @@ Public Class FolhasEspeciaisTests
         Assert.Equal("1 11/03/2024 09/04/2024 1", Situacoes())
         Assert.Equal("15/03/2023 1", Linhas("to_char(pffPerAquisitivo, 'DD/MM/YYYY'), mteUltSituacao", "PESSOA_FIS_FUNC, MATRICULA_EXTERNA WHERE pffCodPessoa=1 AND mteCodPessoa=1"))
         Assert.Contains("Nro. de pessoas canceladas.: 1", Log())
+
+        ' On a part-time schedule, with the 12 days of absence of ferias_faltas.sql: past 7 days
+        ' the 18 days of entitlement lose half (parameter 12), so 9 days.
+        Banco.CarregaDados("ferias_faltas.sql")
+        Banco.Executa("UPDATE RGL_HORARIO SET TipoJornada=1")
+        Roda(Sub() NovoProcessador("FER").CR_Calcula(0))
+        Assert.Equal("50:90 100:900 101:300 900:1200 990:1110", Ficha(1, "FER"))
     End Sub
 
     <Fact>
@@ -123,6 +130,27 @@ Public Class FolhasEspeciaisTests
         ' and Carla have no vested period.
         Assert.Equal("1 9.6 2400", Linhas("finCodPessoa, trim_scale(finValorReferencia), trim_scale(finValorMonetario)",
                                           "FICHAFINANC_DETALHE WHERE finCodigoRubrica=130"))
+
+        Dim sProvisao As Func(Of String) = Function() Linhas("finCodPessoa, trim_scale(finValorReferencia), trim_scale(finValorMonetario)",
+                                                              "FICHAFINANC_DETALHE WHERE finCodigoRubrica=130")
+
+        ' Without the deduction of forfeited periods: none is forfeited here, the same provision.
+        Roda(Sub() NovoProcessador("F1", 0, Sub(p) p.CR_iCodCustom = "CST0218").CR_Calcula(0))
+        Assert.Equal("1 9.6 2400", sProvisao())
+
+        ' The period's only enjoyment on record, its third, begins after the payroll end: the
+        ' provision stands, with CST0218 and with the default calculation (no absences taken off).
+        Banco.Executa("INSERT INTO HIST_FERIAS_AQS (hfaCodPessoa, hfaInicPerAquisitivo, hfaFimPerAquisitivo, hfaQtdeDiasDireito, hfaDiasSaldo, hfaDiasAntecipacao) VALUES (1, '2023-03-15', '2024-03-14', 30, 10, 0);" &
+                      " INSERT INTO HIST_FERIAS_GOZO (hfgCodPessoa, hfgInicPerAquisitivo, hfgNroPeriodoGozo, hfgInicUsoFruicao, hfgFimUsofruicao, hfgAbonoPecuniario, hfgDiasGozados) VALUES (1, '2023-03-15', 3, '2024-04-15', '2024-04-24', 0, 10)")
+        Roda(Sub() NovoProcessador("F1", 0, Sub(p) p.CR_iCodCustom = "CST0218").CR_Calcula(0))
+        Assert.Equal("1 9.6 2400", sProvisao())
+        Roda(Sub() NovoProcessador("F1").CR_Calcula(0))
+        Assert.Equal("1 12 3000", sProvisao())
+
+        ' A part-time schedule: past 7 days of absence the period loses half its twelfths.
+        Banco.Executa("UPDATE RGL_HORARIO SET TipoJornada=1")
+        Roda(Sub() NovoProcessador("F1", 0, Sub(p) p.CR_iCodCustom = "CST0218").CR_Calcula(0))
+        Assert.Equal("1 6 1500", sProvisao())
     End Sub
 
     <Fact>
@@ -155,6 +183,14 @@ Public Class FolhasEspeciaisTests
         Assert.Equal("0", Linhas(sRescisao, "PESSOA_FIS_FUNC WHERE pffCodPessoa=2"))
         Assert.Equal("0 1", Linhas("(SELECT count(*) FROM LOG_CALCULO), mteUltSituacao", "MATRICULA_EXTERNA WHERE mteCodPessoa=2"))
         Assert.Equal("6 20/03/2024 bruno.lima@consultoria.example Produção PM-001-1", Linhas(sPontoMovel, "CST_PONTO_MOVEL WHERE Tipo=6"))
+
+        ' CST0139 records the licença-prêmio of the period from 25/01/2024 to the notice end on
+        ' 20/03/2024: one month, less the two of a paid leave in it, gives no days, not fewer.
+        Banco.Executa("UPDATE SELECAO_RESCISAO SET rscFimAvisoPrevio='2024-03-20'; UPDATE PESSOA_FIS_FUNC SET pffPerAquisitivoLP='2024-01-25' WHERE pffCodPessoa=2;" &
+                      " INSERT INTO HIST_AFASTAMENTO (hafCodPessoa, hafTipoAfastamento, hafDataInicioAfast, hafDataRetorno) VALUES (2, '05', '2024-01-26', '2024-03-01')")
+        mBotoes.Enqueue("Yes")
+        Roda(Sub() NovoProcessador("RES", 0, Sub(p) p.CR_iCodCustom = "CST0139").CR_Calcula(0))
+        Assert.Equal("25/01/2024 0", Linhas("to_char(hlgInicPerAquisitivo, 'DD/MM/YYYY'), trim_scale(hlgNroDias)", "HIST_LIC_PREMIO_GOZO"))
     End Sub
 
     <Fact>

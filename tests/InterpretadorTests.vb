@@ -31,6 +31,11 @@ Public Class InterpretadorTests
         Assert.Equal(5, M_PdrLib.M_iCodErro)
         Assert.Equal("TST005", M_PdrLib.Erro.CodRegra)
         Assert.True(M_PdrLib.M_fMaqRTErro)
+
+        ' A division by zero after the called rule returns is placed on the caller's own line.
+        Assert.Equal(-1, M_PdrLib.M_f76SoftCalc("TST006"))
+        Assert.Equal(3, M_PdrLib.Erro.Codigo)
+        Assert.Equal(3, M_PdrLib.Erro.NroLinha)
     End Sub
 
 End Class

@@ -139,8 +139,10 @@ Public Class MonitorTests
                         ' Regra: SAL to its end, then a stop on entering HE50.
                         f.cmdRegra.PerformClick()
                     Case 2
-                        ' Pare na Regra (typed in lower case) and Conclui: runs free into ATS.
+                        ' Pare na Regra (typed in lower case) and Conclui: runs free into ATS. A
+                        ' rubrica beyond the field's range sets no breakpoint.
                         f.txRegBrk.Text = "ats"
+                        f.txRubBrk.Text = "40000"
                         f.cmdConclui.PerformClick()
                     Case 3
                         ' Pare na Rubrica 50 and Conclui: stops after the store into R50.

@@ -8,9 +8,10 @@
 
 -- PARAM_FERIAS (parameter, occurrence, value, limit): 5 = count absences; 4 / 13 = the absence
 -- rubrica and its offset; 8 = 0, the rubrica is not moved; 1 = the CLT art. 130 bands, days lost
--- (value) up to a number of absence days (limit).
+-- (value) up to a number of absence days (limit); 12 = 0,5, the share a part-time schedule loses
+-- past 7 days of absence.
 INSERT INTO PARAM_FERIAS VALUES (5, 1, 1, 0), (4, 1, 46, 0), (13, 1, 47, 0), (8, 1, 0, 0),
-  (1, 1, 0, 5), (1, 2, 6, 14), (1, 3, 12, 23), (1, 4, 18, 32), (1, 5, 30, 999);
+  (1, 1, 0, 5), (1, 2, 6, 14), (1, 3, 12, 23), (1, 4, 18, 32), (1, 5, 30, 999), (12, 1, 0.5, 0);
 
 -- Ana's absences: 60 h in 06/2023 and 40 h in 11/2023, 20 h of them offset in 12/2023; the 40 h
 -- of 02/2023 fall before the period.
