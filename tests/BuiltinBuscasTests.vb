@@ -48,8 +48,18 @@ Public Class BuiltinBuscasTests
         Assert.Equal(900, M_PdrLib.BRB(116).Campo(1))
         Roda("B015")
         Assert.Equal(3700, M_PdrLib.BRB(115).Campo(1))
+        ' CST0004, sheet "@01/12/2023": every sheet of 12/2023 to 02/2024 from memory.
+        M_PdrLib.M_CSTGLB = "CST0004"
+        Roda("B015A")
+        Assert.Equal(4050, M_PdrLib.BRB(117).Campo(1))
+        M_PdrLib.M_CSTGLB = ""
         Roda("B020")
         Assert.Equal(1850, M_PdrLib.BRB(120).Campo(1))
+        ' March of 2023 (memory) and of 2021 (table) end on their own month's last day, not on 31/03/2024.
+        Roda("B020A")
+        Assert.Equal(0, M_PdrLib.BRB(122).Campo(1))
+        Roda("B020B")
+        Assert.Equal(0, M_PdrLib.BRB(123).Campo(1))
         ' The latest earlier folha of F2 does not define R500; the F1 one of 02/2024 is read.
         Roda("B021")
         Assert.Equal(30, M_PdrLib.BRB(121).Campo(0))
@@ -74,6 +84,9 @@ Public Class BuiltinBuscasTests
         ' 1,5 x 100 / 10.
         Roda("B035")
         Assert.Equal(15, M_PdrLib.BRB(135).Campo(1))
+        ' No UFIR row on 01/01/2024: the default factor 1,5.
+        Roda("B035A")
+        Assert.Equal(1.5, M_PdrLib.BRB(136).Campo(1))
         Roda("B038")
         Assert.Equal(12.5, M_PdrLib.BRB(138).Campo(1))
     End Sub
@@ -95,6 +108,15 @@ Public Class BuiltinBuscasTests
         ' Four days scheduled in 03/2024, 04/03 and 18/03 inside a situation.
         Roda("B082")
         Assert.Equal(2, M_PdrLib.BRB(182).Campo(0))
+        ' By competência 04/2024, closing day 31, period ending 30/04: from 01/04, so the situation of
+        ' 31/03 is outside and the one of code 1 on 01/04 is not an absence; 31/03 and 01/04 count.
+        Banco.Executa("INSERT INTO CPA_PARAMETRO VALUES ('000', 3, '31')")
+        M_PdrLib.FPG.DtFimVigOrig = "30/04/2024"
+        Roda("B082A")
+        Assert.Equal(2, M_PdrLib.BRB(183).Campo(0))
+        ' The parameter would otherwise stay for the later tests.
+        Banco.Executa("DELETE FROM CPA_PARAMETRO")
+        M_PdrLib.M_DiaFechaApurFaltas = 0
     End Sub
 
     <Fact>
@@ -116,6 +138,9 @@ Public Class BuiltinBuscasTests
         ' Deducted in 03, 04 and 05/2024.
         Roda("B088")
         Assert.Equal(1, M_PdrLib.BRB(188).Campo(0))
+        ' Three instalments from 11/2023: 11/2023, 12/2023 and 01/2024.
+        Roda("B088A")
+        Assert.Equal(1, M_PdrLib.BRB(189).Campo(0))
         ' Item I1 (8 and 6) x 50% averaged, plus item I2 10 x 50%.
         Roda("B095")
         Assert.Equal(8.5, M_PdrLib.BRB(195).Campo(1))

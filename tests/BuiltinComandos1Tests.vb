@@ -70,6 +70,16 @@ Public Class BuiltinComandos1Tests
         Roda("C060")
         Assert.Equal(20, M_PdrLib.BVR(14).Num)
         Assert.Equal(21, M_PdrLib.BVR(15).Num)
+        ' Base 1200 is above every band of 2024; the older 2023 band does not apply.
+        Roda("C060A")
+        Assert.Equal(0, M_PdrLib.BVR(14).Num)
+        Assert.Equal(0, M_PdrLib.BVR(15).Num)
+
+        ' CALCBENEFICIO("MED%T"): no band of table T reaches 110 months of service, so the employer pays nothing.
+        M_PdrLib.FPG.DtFimVig = "31/03/2024"
+        Roda("C041A")
+        Assert.Equal(0, M_PdrLib.BVR(1).Num)
+        Assert.Equal(400, M_PdrLib.BVR(2).Num)
     End Sub
 
     <Fact>
@@ -121,6 +131,10 @@ Public Class BuiltinComandos1Tests
         Assert.Equal(3, M_PdrLib.BVR(3).Num)
         Assert.Equal(2, M_PdrLib.BVR(4).Num)
         Assert.Equal(69, M_PdrLib.BVR(5).Num)
+        ' Acquisition day 31 is taken as 29/02 in February.
+        M_PdrLib.PES.dtIniAqs = "31/01/2020"
+        Roda("C062")
+        Assert.Equal(3, M_PdrLib.BVR(4).Num)
 
         ' ESTGESTANTE("GE"): 30 days of indemnified notice from 01/03/2024 (to 30/03), stability to 10/06/2024, day 20.
         Rescisao("01/03/2024", 30, 1, "01/03/2024", "")
@@ -133,6 +147,9 @@ Public Class BuiltinComandos1Tests
         Assert.Equal(2, M_PdrLib.BVR(5).Num)
         Assert.Equal(3, M_PdrLib.BVR(6).Num)
         Assert.Equal(72, M_PdrLib.BVR(7).Num)
+        M_PdrLib.PES.dtIniAqs = "31/01/2020"
+        Roda("C063")
+        Assert.Equal(2, M_PdrLib.BVR(6).Num)
 
         ' ESTACIDTRABPREV("AT"): worked notice ending 15/04/2024, stability to 05/08/2024, day 10.
         Rescisao("15/03/2024", 30, 0, "16/03/2024", "15/04/2024")
@@ -143,6 +160,11 @@ Public Class BuiltinComandos1Tests
         Assert.Equal(3, M_PdrLib.BVR(3).Num)
         Assert.Equal(4, M_PdrLib.BVR(4).Num)
         Assert.Equal(112, M_PdrLib.BVR(5).Num)
+        ' Notice ending 15/05 with acquisition day 31: the last anniversary is 30/04.
+        Rescisao("15/04/2024", 30, 0, "16/04/2024", "15/05/2024")
+        M_PdrLib.PES.dtIniAqs = "31/01/2020"
+        Roda("C064")
+        Assert.Equal(2, M_PdrLib.BVR(4).Num)
     End Sub
 
     <Fact>
@@ -164,6 +186,10 @@ Public Class BuiltinComandos1Tests
         Assert.Equal(5, M_PdrLib.BVR(6).Num)
         Assert.Equal("12/09/2024", M_PdrLib.BVR(7).Data)
         Assert.Equal("N", M_PdrLib.BVR(8).Str)
+        ' Acquisition day 31 is taken as 29/02 and 30/04 in the shorter months.
+        M_PdrLib.PES.dtIniAqs = "31/01/2020"
+        Roda("C065")
+        Assert.Equal(5, M_PdrLib.BVR(5).Num)
 
         ' ESTELEICOESDIRETORIA(1): termination 10/04/2024, grace 165 days from 01/02/2024 (15/07/2024), day 5.
         Rescisao("10/04/2024", 0, 0, "", "")
@@ -173,6 +199,11 @@ Public Class BuiltinComandos1Tests
         Assert.Equal(3, M_PdrLib.BVR(6).Num)
         Assert.Equal(4, M_PdrLib.BVR(7).Num)
         Assert.Equal("01/02/2024", M_PdrLib.BVR(8).Str)
+        ' Termination 10/03 with acquisition day 31: the anniversaries fall on 29/02 and 30/04.
+        Rescisao("10/03/2024", 0, 0, "", "")
+        M_PdrLib.PES.dtIniAqs = "31/01/2020"
+        Roda("C066")
+        Assert.Equal(5, M_PdrLib.BVR(6).Num)
 
         ' ESTRETORNOFERIAS(1): last vacation ended 01/03/2024, + 60 days = 30/04/2024; termination 20/03/2024, day 12.
         Rescisao("20/03/2024", 0, 0, "", "")
@@ -182,6 +213,9 @@ Public Class BuiltinComandos1Tests
         Assert.Equal(2, M_PdrLib.BVR(2).Num)
         Assert.Equal(1, M_PdrLib.BVR(3).Num)
         Assert.Equal("01/03/2024", M_PdrLib.BVR(4).Data)
+        M_PdrLib.PES.dtIniAqs = "31/01/2020"
+        Roda("C067")
+        Assert.Equal(1, M_PdrLib.BVR(2).Num)
 
         ' ESTLICCASAMENTO: wedding 05/03/2024 (user field 14) + 90 days = 03/06/2024; termination 25/03/2024, day 18.
         Rescisao("25/03/2024", 0, 0, "", "")
@@ -191,6 +225,9 @@ Public Class BuiltinComandos1Tests
         Assert.Equal(2, M_PdrLib.BVR(2).Num)
         Assert.Equal(3, M_PdrLib.BVR(3).Num)
         Assert.Equal(70, M_PdrLib.BVR(4).Num)
+        M_PdrLib.PES.dtIniAqs = "31/01/2020"
+        Roda("C068")
+        Assert.Equal(2, M_PdrLib.BVR(3).Num)
     End Sub
 
 End Class

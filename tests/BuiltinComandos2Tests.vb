@@ -48,6 +48,10 @@ Public Class BuiltinComandos2Tests
         Assert.Equal(6, M_PdrLib.BRB(720).Campo(1))
         Assert.Equal(5, M_PdrLib.BRB(721).Campo(0))
         Assert.Equal("10/09/2024", M_PdrLib.BRG(20).Data)
+        ' Acquisition day 31: the anniversary before the base date 30/03 falls on 29/02.
+        M_PdrLib.PES.dtIniAqs = "31/01/2023"
+        Executa("B072", 720)
+        Assert.Equal(5, M_PdrLib.BRB(720).Campo(1))
 
         ' Absences "X5" clipped to March: 01-05 and 25-31; the latest starts on 25/03.
         Executa("B073", 730)
@@ -95,6 +99,32 @@ Public Class BuiltinComandos2Tests
     End Sub
 
     <Fact>
+    Public Sub OcorrenciasDePontoComFechamentoNoDia31()
+        Inicializa()
+        ' Closing day 31 with the pay period ending 30/04: the time-clock period is 01/04 to 30/04.
+        Banco.Executa("INSERT INTO CPA_PARAMETRO VALUES ('000', 3, '31')")
+        M_PdrLib.FPG.DtIniVigOrig = "01/04/2024"
+        M_PdrLib.FPG.DtFimVigOrig = "30/04/2024"
+        ReDim M_PdrLib.M_iVetor(1, 31)
+        Assert.True(M_PdrLib.M_f76GetJornada("H1"))
+        Assert.Equal(30, M_PdrLib.M_DJ.TrabPadraoPerPonto)
+        ' Monday 01/04 opens the period, so 24-30/03 is week 0: the lates of 26/03 and that one day.
+        Executa("B078", 780)
+        Assert.Equal(3, M_PdrLib.BVR(2).Num)
+        Executa("B081", 810)
+        Assert.Equal(1, M_PdrLib.BRB(810).Campo(0))
+        ' Code 24 (2) on 02/04; B097 runs without error.
+        Executa("B087", 870)
+        Assert.Equal(1, M_PdrLib.BRB(870).Campo(0))
+        Executa("B090", 900)
+        Assert.Equal(2, M_PdrLib.BRB(900).Campo(0))
+        Executa("B097", 970)
+        ' The parameter would otherwise stay for the later tests.
+        Banco.Executa("DELETE FROM CPA_PARAMETRO")
+        M_PdrLib.M_DiaFechaApurFaltas = 0
+    End Sub
+
+    <Fact>
     Public Sub Beneficios()
         Inicializa()
         Assert.True(M_PdrLib.M_fCarregaBenefEstend())
@@ -126,6 +156,11 @@ Public Class BuiltinComandos2Tests
         ' Advance starting 02/2024 in 3 installments: 03/2024 is inside.
         Executa("B084", 840)
         Assert.Equal(3, M_PdrLib.BRB(840).Campo(0))
+        ' 05/2024 is past the last of them (04/2024).
+        M_PdrLib.FPG.CompetOriginal = 202405
+        Executa("B084", 840)
+        Assert.Equal(0, M_PdrLib.BRB(840).Campo(0))
+        M_PdrLib.FPG.CompetOriginal = 202403
 
         Executa("B086", 860)
         Assert.Equal(15, M_PdrLib.BRB(860).Campo(0))

@@ -1,13 +1,13 @@
 -- Commands (CALL 5010 Oper1=3) 34-68, rule Cnnn on rubrica nnn0; GEF global 55-57 name user fields 12-14.
 TRUNCATE RUBRICA, TIPOFOLHA_RUBRICA, SIS_CODEXEC, REM_REGRA, RUBRICA_FIXA, LOG_RUBFIXA, EMPRESA_DESCRITOR, BENEFICIO,
  BNF_BENEFICIO_PLANO, BNF_PLANO_VALOR, BNF_OPCAO_PESSOA, DEPENDENTE, FICHAFINANC_DETALHE_BENEF, MOVIMENTO, BASE,
- PESSOA_STATUS, REM_LOG_DADOS, HIST_SALARIO_GRADE, BNF_TABELA_FAIXA, HIST_AFASTAMENTO, HIST_FERIAS_GOZO, LIB_PARAM_GEF;
+ PESSOA_STATUS, REM_LOG_DADOS, HIST_SALARIO_GRADE, BNF_TABELA_FAIXA, HIST_AFASTAMENTO, HIST_FERIAS_GOZO, LIB_PARAM_GEF, TABELA_FAIXA;
 INSERT INTO RUBRICA (rubCodEmpresa, rubCodigoRubrica, rubPrioridade, rubComposicao, rubTipo, rubGravaFicha, rubCodigoRegra, rubAutoComplem, rubVinculacao) VALUES
  ('000', 340, 1, 'I', 'P', 1, 'C034', 0, ''), ('000', 360, 2, 'F', 'D', 1, 'C036', 0, ''),
- ('000', 410, 3, 'I', 'D', 1, 'C041', 0, ''), ('000', 460, 4, 'I', 'P', 1, 'C046', 0, ''),
+ ('000', 410, 3, 'I', 'D', 1, 'C041', 0, ''), ('000', 411, 3, 'I', 'D', 1, 'C041A', 0, ''), ('000', 460, 4, 'I', 'P', 1, 'C046', 0, ''),
  ('000', 480, 5, 'I', 'P', 1, 'C048', 0, ''), ('000', 490, 6, 'I', 'P', 1, 'C049', 0, ''),
  ('000', 550, 7, 'I', 'P', 1, 'C055', 0, ''), ('000', 560, 8, 'I', 'P', 1, 'C056', 0, ''),
- ('000', 580, 9, 'I', 'P', 1, 'C058', 0, ''), ('000', 600, 10, 'I', 'P', 1, 'C060', 0, ''),
+ ('000', 580, 9, 'I', 'P', 1, 'C058', 0, ''), ('000', 600, 10, 'I', 'P', 1, 'C060', 0, ''), ('000', 601, 10, 'I', 'P', 1, 'C060A', 0, ''),
  ('000', 620, 11, 'I', 'P', 1, 'C062', 0, ''), ('000', 630, 12, 'I', 'P', 1, 'C063', 0, ''),
  ('000', 640, 13, 'I', 'P', 1, 'C064', 0, ''), ('000', 650, 14, 'I', 'P', 1, 'C065', 0, ''),
  ('000', 660, 15, 'I', 'P', 1, 'C066', 0, ''), ('000', 670, 16, 'I', 'P', 1, 'C067', 0, ''),
@@ -25,6 +25,10 @@ INSERT INTO SIS_CODEXEC (CodRegra, Constante, CodOp, Oper1, Oper2, aux1, aux2, D
  ('C041', 'MED', 4502, 0, 0, 0, 0, 0, 1, '', 1), ('C041', '2', 4501, 0, 0, 0, 0, 0, 2, '', 1),
  ('C041', '1', 4501, 0, 0, 0, 0, 0, 3, '', 1), ('C041', '', 5010, 3, 41, 0, 0, 0, 4, '', 1),
  ('C041', '', 9030, 0, 0, 0, 0, 0, 5, '', 2),
+-- C041A: CALCBENEFICIO("MED%T": employer share by months of service in TABELA_FAIXA T, VR2 member, VR1 employer)
+ ('C041A', 'MED%T', 4502, 0, 0, 0, 0, 0, 1, '', 1), ('C041A', '2', 4501, 0, 0, 0, 0, 0, 2, '', 1),
+ ('C041A', '1', 4501, 0, 0, 0, 0, 0, 3, '', 1), ('C041A', '', 5010, 3, 41, 0, 0, 0, 4, '', 1),
+ ('C041A', '', 9030, 0, 0, 0, 0, 0, 5, '', 2),
 -- C046: BUSCAMOVIMENTO(01/03/2024, "F1", 01/03/2024, base 900, 0 = by base, VR3 ref, VR4 valor)
  ('C046', '01/03/2024', 4500, 0, 0, 0, 0, 0, 1, '', 1), ('C046', 'F1', 4502, 0, 0, 0, 0, 0, 2, '', 1),
  ('C046', '01/03/2024', 4500, 0, 0, 0, 0, 0, 3, '', 1), ('C046', '900', 4501, 0, 0, 0, 0, 0, 4, '', 1),
@@ -62,6 +66,12 @@ INSERT INTO SIS_CODEXEC (CodRegra, Constante, CodOp, Oper1, Oper2, aux1, aux2, D
  ('C060', '200', 4501, 0, 0, 0, 0, 0, 5, '', 1), ('C060', '14', 4501, 0, 0, 0, 0, 0, 6, '', 1),
  ('C060', '15', 4501, 0, 0, 0, 0, 0, 7, '', 1), ('C060', '', 5010, 3, 60, 0, 0, 0, 8, '', 1),
  ('C060', '', 9030, 0, 0, 0, 0, 0, 9, '', 2),
+-- C060A: ENQUADRABENEF("VT", 01/03/2024, 0, base 1200, valor 200, VR14 valor, VR15 dias)
+ ('C060A', 'VT', 4502, 0, 0, 0, 0, 0, 1, '', 1), ('C060A', '01/03/2024', 4500, 0, 0, 0, 0, 0, 2, '', 1),
+ ('C060A', '0', 4501, 0, 0, 0, 0, 0, 3, '', 1), ('C060A', '1200', 4501, 0, 0, 0, 0, 0, 4, '', 1),
+ ('C060A', '200', 4501, 0, 0, 0, 0, 0, 5, '', 1), ('C060A', '14', 4501, 0, 0, 0, 0, 0, 6, '', 1),
+ ('C060A', '15', 4501, 0, 0, 0, 0, 0, 7, '', 1), ('C060A', '', 5010, 3, 60, 0, 0, 0, 8, '', 1),
+ ('C060A', '', 9030, 0, 0, 0, 0, 0, 9, '', 2),
 -- C062: ESTSERVMILITAR("SM", VR5, VR4, VR3, VR2 tipo, VR1 fim estabilidade)
  ('C062', 'SM', 4502, 0, 0, 0, 0, 0, 1, '', 1), ('C062', '5', 4501, 0, 0, 0, 0, 0, 2, '', 1),
  ('C062', '4', 4501, 0, 0, 0, 0, 0, 3, '', 1), ('C062', '3', 4501, 0, 0, 0, 0, 0, 4, '', 1),
@@ -119,6 +129,7 @@ INSERT INTO HIST_SALARIO_GRADE VALUES (7, '2023-06-01', 1, 3), (7, '2024-02-10',
 INSERT INTO BNF_TABELA_FAIXA VALUES ('001', 'VT', '2023-01-01', 1, 5000, 1, 1, 0, 0, 999, 10),
  ('001', 'VT', '2024-01-01', 1, 600, 10, 100, 0, 0, 999, 20), ('001', 'VT', '2024-01-01', 2, 1000, 8, 100, 10, 4, 20, 21),
  ('001', 'VT', '2024-05-01', 1, 5000, 1, 1, 0, 0, 999, 30);
+INSERT INTO TABELA_FAIXA VALUES ('T', '001', '2024-01-01', 1, 12, 1, 2, 0, 0, 0);
 INSERT INTO HIST_AFASTAMENTO (hafCodPessoa, hafTipoAfastamento, hafDataInicioAfast, hafDataFimEstabil, hafDataParto) VALUES
  (7, 'SM', '2024-01-01', '2024-05-18', NULL), (7, 'GE', '2023-09-01', '2024-06-10', '2023-12-01'),
  (7, 'AT', '2024-02-01', '2024-08-05', NULL), (7, 'AT', '2023-01-01', '2023-02-01', NULL);
