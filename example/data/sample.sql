@@ -1,5 +1,5 @@
 -- Sample data: company 001, its normal folha F1 for March 2024, three employees and five
--- rubricas whose rules are compiled by hand into SIS_CODEXEC (docs: jobs.md §4.6).
+-- rubricas whose rules are compiled by hand into SIS_CODEXEC.
 -- Runs after src/db/schema.sql and libs.sql; empties every table it fills (and the module options
 -- and GEF parameters: their defaults apply), so it can be re-run.
 TRUNCATE EMPRESA, EMPRESA_DESCRITOR, FILIAL, RGL_GRUPO_HORARIO, RGL_HORARIO, TIPOFOLHA, PARAMCALC, SITUACAO, TIPOFOLHA_SITUACAO,

@@ -1,4 +1,4 @@
--- Rubricas of folha F1 with two rules compiled by hand (jobs.md 4.6) and one of folha F2 without.
+-- Rubricas of folha F1 with two rules compiled by hand and one of folha F2 without.
 TRUNCATE RUBRICA, TIPOFOLHA_RUBRICA, SIS_CODEXEC, REM_REGRA, LIB_OPCAO_MODULO;
 INSERT INTO RUBRICA (rubCodEmpresa, rubCodigoRubrica, rubPrioridade, rubComposicao, rubTipo, rubGravaFicha, rubCodigoRegra, rubAutoComplem, rubVinculacao) VALUES
  ('000', 100, 1, 'I', 'P', 1, 'TST001', 0, ''),
