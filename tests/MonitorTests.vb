@@ -53,7 +53,10 @@ Public Class MonitorTests
         AddHandler oRelogio.Tick,
             Sub()
                 Dim f As fMonitor = Application.OpenForms.OfType(Of fMonitor)().FirstOrDefault()
-                If f Is Nothing OrElse Not f.Visible OrElse M_PdrLib.M_fSegue <> 0 OrElse M_PdrLib.M_iCancelado OrElse f.txLinha.Text = "" Then
+                ' Once a rule's FIM has run ("FIM" selected, "Fim" shown) the processor goes on
+                ' without waiting, however long the screen stays.
+                If f Is Nothing OrElse Not f.Visible OrElse M_PdrLib.M_fSegue <> 0 OrElse M_PdrLib.M_iCancelado OrElse f.txLinha.Text = "" OrElse
+                   (f.txInstr.Text = "Fim" AndAlso RTrim(CStr(f.List2.SelectedItem)) = "FIM") Then
                     sVisto = Nothing
                     Return
                 End If
