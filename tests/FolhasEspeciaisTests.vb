@@ -128,11 +128,9 @@ Public Class FolhasEspeciaisTests
         ' Ana's vested period: 60 + 40 - 20 h of absence in 03/2023-02/2024, 80 / (200 / 30) = 12
         ' days, band "up to 14": 6 days lost, 12 - 6 / 2,5 = 9,6 twelfths; 3000 / 12 x 9,6. Bruno
         ' and Carla have no vested period.
-        Assert.Equal("1 9.6 2400", Linhas("finCodPessoa, trim_scale(finValorReferencia), trim_scale(finValorMonetario)",
-                                          "FICHAFINANC_DETALHE WHERE finCodigoRubrica=130"))
-
         Dim sProvisao As Func(Of String) = Function() Linhas("finCodPessoa, trim_scale(finValorReferencia), trim_scale(finValorMonetario)",
                                                               "FICHAFINANC_DETALHE WHERE finCodigoRubrica=130")
+        Assert.Equal("1 9.6 2400", sProvisao())
 
         ' Without the deduction of forfeited periods: none is forfeited here, the same provision.
         Roda(Sub() NovoProcessador("F1", 0, Sub(p) p.CR_iCodCustom = "CST0218").CR_Calcula(0))
