@@ -149,6 +149,10 @@ endErr:
         SIT.DirMax = 0
         SIT.Saldo = 0
         SIT.Antecip = 0
+        ' Nor does a situation read for an earlier person stay for the restore in M_fAtualizaDados.
+        M_sUltSitPessoa = ""
+        M_sCdSitPessoa = ""
+        M_dDtSitPessoa = Nothing
 
         Dim sSQL As New StringBuilder
 

@@ -233,7 +233,8 @@ Partial Module M_PdrLib
 
     goCnxB = New ADODB.ConnectionClass
     SetaConexaoPDR(goCnxB, M_iClasseBD, M_CnxString, False)
-    ' This flag only marks the writing stretch. The error handler just clears it.
+    ' The writing stretch runs in one transaction on goCnxB; the error handler rolls it back.
+    goCnxB.BeginTrans()
     bCtrlTran = True
 
     If pTpFolha = TPFLH_FER Then
@@ -641,6 +642,7 @@ Partial Module M_PdrLib
       M_sWriteStatus("** Matr:" & PES.lNroMatr & " (Filial: " & BRD(9).Num & ")")
     End If
 
+    goCnxB.CommitTrans()
     bCtrlTran = False
 
 
@@ -767,6 +769,7 @@ L_FIM_M_fAtualizaDados:
 fAtualizaDados_Erro:
     M_fMsgErro(Err.Number, Err.Description, , sFunc)
     If bCtrlTran Then
+      goCnxB.RollbackTrans()
       bCtrlTran = False
     End If
 

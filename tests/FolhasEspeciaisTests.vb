@@ -182,6 +182,16 @@ Public Class FolhasEspeciaisTests
         Assert.Equal("0 1", Linhas("(SELECT count(*) FROM LOG_CALCULO), mteUltSituacao", "MATRICULA_EXTERNA WHERE mteCodPessoa=2"))
         Assert.Equal("6 20/03/2024 bruno.lima@consultoria.example Produção PM-001-1", Linhas(sPontoMovel, "CST_PONTO_MOVEL WHERE Tipo=6"))
 
+        ' With the agents' integration on (module 9, option 20), his blank CPF fails its last step:
+        ' the writes before it are undone too.
+        Banco.Executa("INSERT INTO LIB_OPCAO_MODULO VALUES (9, 20, '1'); UPDATE PESSOA_FISICA SET pfiCPFNumeroDigito = '' WHERE pfiCodPessoa = 2")
+        mBotoes.Enqueue("Yes")
+        Roda(Sub() NovoProcessador("RES").CR_Calcula(0))
+        Assert.Equal("2 20/03/2024 20/03/2024 1", Situacoes())
+        Assert.Equal("0", Linhas(sRescisao, "PESSOA_FIS_FUNC WHERE pffCodPessoa=2"))
+        Assert.Equal("0 1", Linhas("(SELECT count(*) FROM LOG_CALCULO), mteUltSituacao", "MATRICULA_EXTERNA WHERE mteCodPessoa=2"))
+        Banco.Executa("DELETE FROM LIB_OPCAO_MODULO; UPDATE PESSOA_FISICA SET pfiCPFNumeroDigito = '12345678909' WHERE pfiCodPessoa = 2")
+
         ' CST0139 records the licença-prêmio of the period from 25/01/2024 to the notice end on
         ' 20/03/2024: one month, less the two of a paid leave in it, gives no days, not fewer.
         Banco.Executa("UPDATE SELECAO_RESCISAO SET rscFimAvisoPrevio='2024-03-20'; UPDATE PESSOA_FIS_FUNC SET pffPerAquisitivoLP='2024-01-25' WHERE pffCodPessoa=2;" &
