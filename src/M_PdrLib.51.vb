@@ -553,6 +553,9 @@ L1714:
         FER.Licenca = 0
         FER.dtIniLic = ""
         FER.dtFimLic = ""
+        FER.LRMes = 0
+        FER.LRMesS = 0
+        FER.LRMesSS = 0
 
         'VERIFICA SE DIREITO É MAIOR QUE FERIAS GOZADAS
         If FER.DGozo + FER.Abono > FER.DirMax Then
@@ -602,7 +605,7 @@ L1714:
             If FER.Licenca > 0 Then 'COM LICENCA RESTRITAS
                 ' Adding 0.5 and then applying Fix rounds half up. For example, 4.5 becomes
                 ' 5.0, which gives 5 days.
-                FER.Licenca = FER.Licenca + 0.5
+                FER.Licenca = Fix(FER.Licenca + 0.5)
                 FER.dtIniLic = DateAdd("d", 1, FER.dtFimUsu)
                 FER.dtFimLic = DateAdd("d", Fix(FER.Licenca) - 1, FER.dtIniLic)
                 FER.dtRet = DateAdd("d", 1, FER.dtFimLic)

@@ -114,6 +114,17 @@ Public Class FolhasEspeciaisTests
         Banco.Executa("UPDATE RGL_HORARIO SET TipoJornada=1")
         Roda(Sub() NovoProcessador("FER").CR_Calcula(0))
         Assert.Equal("50:90 100:900 101:300 900:1200 990:1110", Ficha(1, "FER"))
+
+        ' Collective vacation (FolhaComplem 4) of 01-30/03 for Ana admitted 01/05/2023: 10 months, 25
+        ' days; with restricted leave (parameter 7) 5 days of leave in March, RI(162): 3000 / 30 x 5.
+        Banco.CarregaDados("sample.sql") : Banco.CarregaDados("ferias_rescisao.sql")
+        Banco.Executa("INSERT INTO PARAMCALC (pclCodEmpresa, pclCodFolha, pclDtInicVigencia, pclDataCompetencia, pclCaracFolha, pclValidFolha, pclDtFimVigencia, pclDataPagto, pclReserva)" &
+                      " VALUES ('001', 'FER', '2024-03-01', 202403, 4, 0, '2024-03-30', '2024-02-28', '0FER'); INSERT INTO PARAM_FERIAS VALUES (7, 1, 1, 0);" &
+                      " UPDATE PESSOA_FUNC SET pfuDtInicioContrato='2023-05-01' WHERE pfuCodPessoa=1; UPDATE SIS_CODEXEC SET Oper1=162 WHERE CodRegra='FERIAS' AND Oper1=35")
+        Roda(Sub() NovoProcessador("FER", 4).CR_Calcula(0))
+        Assert.Equal("50:49.99 100:500 101:166.66 900:666.66 990:616.67", Ficha(1, "FER", 4))
+        ' Bruno and Carla, after her, have no leave, so none to pay.
+        Assert.Equal("", Ficha(2, "FER", 4) & Ficha(3, "FER", 4))
     End Sub
 
     <Fact>
