@@ -60,7 +60,7 @@ Partial Module M_PdrLib
             If pOcor = 0 Then
                 ' With no type given, excluded days are subtracted from the range: 10 days, 2
                 ' schedule rows and 1 branch row give 7. A day listed in both calendars is
-                ' subtracted once for each.
+                ' subtracted once.
                 fi_Dias = fi_Dias - oRs.Fields("c").Value
             Else
                 fi_Dias = oRs.Fields("c").Value
@@ -73,19 +73,33 @@ Partial Module M_PdrLib
         sSQL.Append(" and NroFilial = " & PES.iNroFilial)
         sSQL.Append(" AND Dia BETWEEN " & oDll.CR_FormatData(pDtInicio, M_iClasseBD))
         sSQL.Append(" AND " & oDll.CR_FormatData(pDtFim, M_iClasseBD))
+        Dim cmdFilial As New ADODB.Command
         If pOcor = 0 Then
             sSQL.Append(" AND (TipoOcorrencia=2 OR TipoOcorrencia=3)")
         Else
             sSQL.Append(" AND TipoOcorrencia=" & pOcor)
         End If
-        oRs = goCnxA.Execute(sSQL.ToString, Missing.Value, 0)
+        ' A day the schedule calendar already counted is not counted again.
+        sSQL.Append(" AND Dia NOT IN (SELECT HC.Dia FROM RGL_HORARIO_CALENDARIO HC,RGL_HORARIO H,EMPRESA_DESCRITOR")
+        sSQL.Append(" WHERE HC.CodEmpresa=H.CodEmpresa AND HC.CodGrupo=H.CodGrupo AND HC.CodEmpresa=dcrCodEmpHorar")
+        sSQL.Append(" AND dcrCodEmpresa=FILIAL_CALENDARIO.CodEmpresa AND H.CodHorario=?")
+        If pOcor = 0 Then
+            sSQL.Append(" AND (HC.TipoOcorrencia=1 OR HC.TipoOcorrencia=2 OR HC.TipoOcorrencia=3))")
+        Else
+            sSQL.Append(" AND HC.TipoOcorrencia=FILIAL_CALENDARIO.TipoOcorrencia)")
+        End If
+        cmdFilial.Parameters.Append(cmdFilial.CreateParameter("CodHorario", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, System.Math.Max(1, Len(pCodHorar)), pCodHorar))
+        cmdFilial.ActiveConnection = goCnxA
+        cmdFilial.CommandType = ADODB.CommandTypeEnum.adCmdText
+        cmdFilial.CommandText = sSQL.ToString
+        oRs = cmdFilial.Execute()
         If Not oRs.EOF Then
             If Not IsDBNull(oRs.Fields("Tot").Value) Then
                 If pOcor = 0 Then
                     fi_Dias = fi_Dias - oRs.Fields("Tot").Value
                 Else
                     ' With a type given, the result is schedule rows plus branch rows of that
-                    ' type.
+                    ' type on other days.
                     fi_Dias = fi_Dias + oRs.Fields("Tot").Value
                 End If
             End If

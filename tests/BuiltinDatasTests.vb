@@ -58,7 +58,8 @@ Public Class BuiltinDatasTests
         Assert.Equal(3, M_PdrLib.BRB(2032).Campo(0))       ' TEMMOVIMENTO: Proc of R150
         Assert.Equal(1234.5, M_PdrLib.BRB(2037).Campo(1))  ' VALORFOLHAORIGEM: Valor of R150
         Assert.Equal(1234.56, M_PdrLib.BRB(2038).Campo(1)) ' CAMPODEUSUARIO, numeric field
-        Assert.Equal(5, M_PdrLib.BRB(2042).Campo(0))       ' DIASCALENDARIO: 10 days - 4 schedule - 1 filial
+        Assert.Equal(5, M_PdrLib.BRB(2042).Campo(0))       ' DIASCALENDARIO: 10 days - 4 schedule - 1 filial (10/03 in both)
+        Assert.Equal(3, M_PdrLib.BRB(2042).Campo(1))       ' and type 2: 2 schedule + 2 filial, 10/03 once
         Assert.Equal(1234.5, M_PdrLib.BRB(2076).Campo(1))  ' CONVERTETEXTONUMERO
     End Sub
 
