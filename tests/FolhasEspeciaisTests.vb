@@ -160,6 +160,12 @@ Public Class FolhasEspeciaisTests
         Banco.Executa("UPDATE RGL_HORARIO SET TipoJornada=1")
         Roda(Sub() NovoProcessador("F1", 0, Sub(p) p.CR_iCodCustom = "CST0218").CR_Calcula(0))
         Assert.Equal("1 6 1500", sProvisao())
+
+        ' The current period's schedule is open (its end is not a year on) with no enjoyment yet:
+        ' the same provision.
+        Banco.Executa("DELETE FROM HIST_FERIAS_GOZO; UPDATE HIST_FERIAS_AQS SET hfaFimPerAquisitivo='2024-03-10'")
+        Roda(Sub() NovoProcessador("F1", 0, Sub(p) p.CR_iCodCustom = "CST0218").CR_Calcula(0))
+        Assert.Equal("1 6 1500", sProvisao())
     End Sub
 
     <Fact>
