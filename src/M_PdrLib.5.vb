@@ -29,9 +29,9 @@ Partial Module M_PdrLib
             ElseIf IdVtSec = 3 Then
                 IdVtSec = 4
             Else
-                ' The function still returns True here. Callers can only see that all five blocks
-                ' are used through Erro.Descricao.
+                ' All five blocks are used: False ends the load.
                 Erro.Descricao = "Memória de vetores insuficiente!"
+                bOk = False
                 MarcaEndereco = bOk
                 Exit Function
             End If
